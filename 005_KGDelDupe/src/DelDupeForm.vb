@@ -297,7 +297,7 @@ Public Class DelDupeForm
                         ' The dialog starts in the folder of the first dropped file; choosing that
                         ' folder overwrites the sources.
                         FolderBrowserDialog1.SelectedPath = _
-                            CStr(listBoxFiles.Items(0)).Substring(0, CStr(listBoxFiles.Items(0)).LastIndexOf("\"))
+                            Path.GetDirectoryName(CStr(listBoxFiles.Items(0)))
                         nResult = FolderBrowserDialog1.ShowDialog(Me)
                         Dim sDirectoryToSave As String = FolderBrowserDialog1.SelectedPath
                         If 1 = nResult Then
@@ -312,8 +312,8 @@ Public Class DelDupeForm
                                 saveDataToFileSQLite(sFilenameToSave, sDirectoryToSave, False, True)
                                 ' asFileChecked holds the output paths, one per source file, in
                                 ' list order.
-                                asFileChecked(nIndex) = sDirectoryToSave & "\" & _
-                                    sFilenameToSave.Substring(sFilenameToSave.LastIndexOf("\") + 1)
+                                asFileChecked(nIndex) = _
+                                    Path.Combine(sDirectoryToSave, Path.GetFileName(sFilenameToSave))
                                 nIndex = nIndex + 1
                                 nProcessed = nProcessed + 1
                                 Application.DoEvents()
@@ -1107,8 +1107,8 @@ Public Class DelDupeForm
 
     Private Sub saveDataToFileSQLite(ByVal sFilename As String, ByVal bAppend As Boolean, _
         ByVal bOnlyThisFile As Boolean)
-        ' Writes back to the same path: the folder is cut from sFilename at its last backslash.
-        saveDataToFileSQLite(sFilename, sFilename.Substring(0, sFilename.LastIndexOf("\")), _
+        ' Writes back to the same path: the folder is the directory part of sFilename.
+        saveDataToFileSQLite(sFilename, Path.GetDirectoryName(sFilename), _
             bAppend, bOnlyThisFile)
     End Sub
 
@@ -1130,8 +1130,7 @@ Public Class DelDupeForm
             ' Encoding.Default is the system ANSI code page, while input is read as Shift_JIS; the
             ' two match only where that code page is Shift_JIS.
             swWriter = New System.IO.StreamWriter( _
-                sFolder & "\" & _
-                sFilename.Substring(sFilename.LastIndexOf("\") + 1), _
+                Path.Combine(sFolder, Path.GetFileName(sFilename)), _
                 bAppend, System.Text.Encoding.Default)
         Catch ex As System.Exception
             ' Matching the message text means this branch only runs with Japanese system messages.
@@ -1219,7 +1218,7 @@ Public Class DelDupeForm
                                 """{0}"",""{1}""", sdrReader(0), sdrReader(1))
                         Case 2 ' 電話番号のみ
                             sRecord = sRecord & String.Format( _
-                                """{0}""", sdrReader(0))
+                                """{0}""", sdrReader(1))
                         Case Else
                             sRecord = sRecord & String.Format( _
                                 """{0}"",""{1}"",""{2}""", _
