@@ -1141,7 +1141,7 @@ Public Class Form1
     Private Sub saveDataToFileJet(ByVal sFilename As String, ByVal bAppend As Boolean, ByVal bOnlyThisFile As Boolean)
         ' The output keeps the source file name; this overload writes it back into the folder it
         ' came from.
-        saveDataToFileJet(sFilename, sFilename.Substring(0, sFilename.LastIndexOf("\")), bAppend, bOnlyThisFile)
+        saveDataToFileJet(sFilename, Path.GetDirectoryName(sFilename), bAppend, bOnlyThisFile)
     End Sub
 
     ''' <summary>
@@ -1163,7 +1163,7 @@ Public Class Form1
 
         ' Encoding.Default is the system ANSI code page, not the explicit Shift_JIS used for
         ' reading.
-        Dim sw As New System.IO.StreamWriter(sFolder & "\" & sFilename.Substring(sFilename.LastIndexOf("\") + 1), bAppend, System.Text.Encoding.Default)
+        Dim sw As New System.IO.StreamWriter(Path.Combine(sFolder, Path.GetFileName(sFilename)), bAppend, System.Text.Encoding.Default)
 
         dbCommon.setDBObjects(co, cmSelect, sFileMdb)
         co2 = co

@@ -31,7 +31,7 @@ Public Class WebClientEx
         ' Dispatch on URL prefix: listing-service replies are parsed as XML, search API replies
         ' trigger page scraping, and other search pages only get a mark in the commercial build
         ' when a fax is already known.
-        If Url.IndexOf("http://203.0.113.61") = 0 Then
+        If Url.IndexOf("http://203.0.113.10") = 0 Then
             NpRest()
         ElseIf Url.IndexOf("http://api.search.yahoo.co.jp") = 0 Then
             sPoint = ""
