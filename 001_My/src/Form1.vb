@@ -1451,8 +1451,10 @@ Public Class Form1
                             ' request to the host built by makeUrl_NP that returned no fax but a
                             ' follow-up URL. The row goes back to status 1 with that URL for a
                             ' second request. Its completion is subtracted again from nCompBuff,
-                            ' since the row is not finished.
-                            If wcWebClient(i).getUrl.IndexOf("http://203.0.113.10") = 0 AndAlso wcWebClient(i).sFax = "" AndAlso Not wcWebClient(i).sNextUrl = "" Then
+                            ' since the row is not finished. Only the tick that completed the row
+                            ' (nRet) sends it on: an idle client keeps its last reply, and later
+                            ' ticks would otherwise send the row round again.
+                            If 0 < nRet AndAlso wcWebClient(i).getUrl.IndexOf("http://203.0.113.10") = 0 AndAlso wcWebClient(i).sFax = "" AndAlso Not wcWebClient(i).sNextUrl = "" Then
                                 cm_call.CommandText = "update t_data set url=@url, status=1, date_last_update=@date where id_data=@id_data"
                                 cm_call.Parameters.Add(New SQLiteParameter("@url", wcWebClient(i).sNextUrl))
                                 cm_call.Parameters.Add(New SQLiteParameter("@date", DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss")))
