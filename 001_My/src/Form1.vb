@@ -686,8 +686,9 @@ Public Class Form1
                 Case Else
             End Select
 
-            ' tmTimer2 then sees bStop and finishes the run.
-            tmTimer1.Stop()
+            ' tmTimer2 then sees bStop and finishes the run. After Cancel the search goes on, as the
+            ' question says, so the search timer keeps running.
+            If bStop Then tmTimer1.Stop()
             tmTimer2.Start()
 
             Try
@@ -1952,6 +1953,7 @@ Public Class Form1
 
     Private Sub btnRegistUser_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRegistUser.Click
         If btnRegistUser.Text = "有料版登録(&R)" Then
+            Dim nLastProductId As Integer = license.productId
             license.key = tbKey.Text
             license.oemId = ID_OEM
             license.productId = MAX_ID_PRODUCT
@@ -1984,6 +1986,8 @@ Public Class Form1
                 Case Else
                     MessageBox.Show(Me, "登録キーは32桁の英数字で、顧客激増 タウン検索とは別に発行されたものになります。" & vbNewLine & "ご確認の上、再度入力してください。", "申し訳ございません", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     license.key = ""
+                    ' A refused key leaves the product as it was, as the free registration does.
+                    license.productId = nLastProductId
             End Select
             setTitle(license.productId)
             enablePanel()

@@ -88,22 +88,26 @@ Public Class InternetExplorerStandIn
         Console.WriteLine("browser: open " & CStr(URL))
         sLocation = CStr(URL)
         state = SHDocVw.tagREADYSTATE.READYSTATE_LOADING
-        Dim html As String
-        Try
-            Using wc As New WebClient()
-                wc.Proxy = WebRequest.DefaultWebProxy
-                Dim bytes As Byte() = wc.DownloadData(sLocation)
-                Dim charset As Match = Regex.Match(wc.ResponseHeaders("Content-Type") & "", "charset=([\w-]+)")
-                html = If(charset.Success, Encoding.GetEncoding(charset.Groups(1).Value), Encoding.UTF8).GetString(bytes)
-            End Using
-        Catch ex As WebException
-            html = "<html><body>" & ex.Message & "</body></html>"
-        End Try
-        oDocument = New HtmlDocumentStandIn(html)
+        ' Loaded on a pool thread: a caller on the UI thread would otherwise deadlock Mono's
+        ' HttpWebRequest, whose continuations go to the UI thread's synchronization context.
+        oDocument = New HtmlDocumentStandIn(Threading.Tasks.Task.Run(Function() Load(sLocation)).Result)
         state = SHDocVw.tagREADYSTATE.READYSTATE_COMPLETE
         RaiseEvent DownloadComplete()
         RaiseEvent DocumentComplete(Me, URL)
     End Sub
+
+    Private Shared Function Load(ByVal url As String) As String
+        Try
+            Using wc As New WebClient()
+                wc.Proxy = WebRequest.DefaultWebProxy
+                Dim bytes As Byte() = wc.DownloadData(url)
+                Dim charset As Match = Regex.Match(wc.ResponseHeaders("Content-Type") & "", "charset=([\w-]+)")
+                Return If(charset.Success, Encoding.GetEncoding(charset.Groups(1).Value), Encoding.UTF8).GetString(bytes)
+            End Using
+        Catch ex As WebException
+            Return "<html><body>" & ex.Message & "</body></html>"
+        End Try
+    End Function
 
     Public Sub Quit() Implements SHDocVw.WebBrowser.Quit
         Visible = False
