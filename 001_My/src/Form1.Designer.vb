@@ -32,6 +32,13 @@ Partial Class Form1
             End If
         End If
         MyBase.Dispose(disposing)
+        ' Under Mono the DoEvents of isNoData (dbCommon.setDBObjects) dispatches the quit message
+        ' that closing this main form posted, and a new one would go to its destroyed window: post
+        ' it again to the thread, or the message loop runs on with no window.
+        If disposing Then
+            My.Application.ApplicationContext.MainForm = Nothing
+            Application.ExitThread()
+        End If
     End Sub
 
     'Windows フォーム デザイナで必要です。
