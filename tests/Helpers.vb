@@ -9,9 +9,12 @@ Imports Timer = System.Windows.Forms.Timer
 Module Helpers
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
+    ''' <summary>Calls a method by its argument types, or by name where it has no overload (ByRef
+    ''' parameters); ByRef results come back in args.</summary>
     Function CallPrivate(ByVal o As Object, ByVal name As String, ParamArray args As Object()) As Object
         Dim types As Type() = args.Select(Function(a) a.GetType()).ToArray()
-        Return o.GetType().GetMethod(name, Flags, Nothing, types, Nothing).Invoke(o, args)
+        Dim m As MethodInfo = If(o.GetType().GetMethod(name, Flags, Nothing, types, Nothing), o.GetType().GetMethod(name, Flags))
+        Return m.Invoke(o, args)
     End Function
 
     Function GetMember(ByVal o As Object, ByVal name As String) As Object
@@ -69,13 +72,12 @@ Public Class DialogAnswerer
     End Sub
 
     Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f.Modal AndAlso f.Visible AndAlso answers.Count > 0 Then
-                Seen.Add(f.Text & ": " & String.Join(" | ", AllControls(f).Select(Function(c) c.GetType().Name & "=" & c.Text)))
-                answers.Dequeue()(f)
-                Return
-            End If
-        Next
+        ' The newest modal dialog is the one waiting for an answer.
+        Dim f As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(o) o.Modal AndAlso o.Visible)
+        If f IsNot Nothing AndAlso answers.Count > 0 Then
+            Seen.Add(f.Text & ": " & String.Join(" | ", AllControls(f).Select(Function(c) c.GetType().Name & "=" & c.Text)))
+            answers.Dequeue()(f)
+        End If
     End Sub
 
     Public Shared Function AllControls(ByVal c As Control) As IEnumerable(Of Control)
@@ -90,7 +92,19 @@ End Class
 Module Answers
     ''' <summary>Clicks the dialog's button that shows this text (message boxes, file dialogs).</summary>
     Function Press(ByVal text As String) As Action(Of Form)
-        Return Sub(f) DialogAnswerer.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = text).PerformClick()
+        ' Clicked after the timer's tick returns, so a dialog that the click opens is answered too.
+        Return Sub(f)
+                   Dim button As Button = DialogAnswerer.AllControls(f).OfType(Of Button)().First(Function(b) b.Text = text)
+                   f.BeginInvoke(New MethodInvoker(AddressOf button.PerformClick))
+               End Sub
+    End Function
+
+    ''' <summary>Types text into the dialog's first text box, then clicks the button.</summary>
+    Function Type(ByVal text As String, ByVal button As String) As Action(Of Form)
+        Return Sub(f)
+                   DialogAnswerer.AllControls(f).OfType(Of TextBox)().First().Text = text
+                   Press(button)(f)
+               End Sub
     End Function
 
     ''' <summary>Types a full path into Mono's save dialog and saves.</summary>
