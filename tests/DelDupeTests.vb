@@ -13,6 +13,8 @@ Public Class DelDupeTests
     Private ReadOnly db As String = Path.Combine(folder, "kgdd.tmp")
 
     Public Sub New()
+        ' KG-DelDupe.exe gets len_max registered as the entry program; here xunit is the entry.
+        System.Data.SQLite.SQLiteFunction.RegisterFunction(GetType(DelDupeForm).Assembly.GetType("KG_DelDupe.len_max"))
         File.Copy(Path.Combine(ProgramFolder(), "kgdd.bin"), db)
         SetMember(form, "sFileMdb", db)
         SetMember(form, "bIsWorking", True)
@@ -161,5 +163,35 @@ Public Class DelDupeTests
         CallPrivate(form, "cleanData")
         Dim merged As String() = Query(db, "select fax, genre, flag_save from t_data where flag_save=1").Single()
         Assert.Equal({"0120-111-111", "xyz", "1"}, merged)
+    End Sub
+    <Fact>
+    Sub D1_D9_SettingsDefaultOnFirstStart_SavedOnCloseAndRestored()
+        Dim file As String = Path.Combine(Application.StartupPath, ".dd.bin")
+        IO.File.Delete(file)
+        Try
+            Dim first As New DelDupeForm()
+            CallPrivate(first, "Form1_Load", first, EventArgs.Empty)
+            Assert.True(Ctl(Of CheckBox)(first, "chkName").Checked AndAlso Ctl(Of CheckBox)(first, "chkAddress").Checked)
+            Assert.True(Ctl(Of RadioButton)(first, "rbToOneFile").Checked)
+            Ctl(Of CheckBox)(first, "chkTel").Checked = True
+            Ctl(Of RadioButton)(first, "rbToOriginal").Checked = True
+            first.Dispose()
+            Dim second As New DelDupeForm()
+            CallPrivate(second, "Form1_Load", second, EventArgs.Empty)
+            Assert.True(Ctl(Of CheckBox)(second, "chkTel").Checked)
+            Assert.True(Ctl(Of RadioButton)(second, "rbToOriginal").Checked)
+            second.Dispose()
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub D2_FileList_AcceptsCsvAndTxtOnly_ResetClears()
+        Dim list As ListBox = Drop(form, "/tmp/a.csv", "/tmp/b.TXT", "/tmp/c.doc")
+        Assert.Equal({"/tmp/a.csv", "/tmp/b.TXT"}, list.Items.Cast(Of String)())
+        Assert.Equal(" CSV以外はドロップできません", Ctl(Of StatusBar)(form, "stStatus").Text)
+        CallPrivate(form, "btnReset_Click", form, EventArgs.Empty)
+        Assert.Empty(list.Items)
     End Sub
 End Class

@@ -74,6 +74,15 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
+    Sub G2_FileList_AcceptsCsvAndTxtOnly_ResetClears()
+        Dim list As ListBox = Drop(form, "/tmp/a.csv", "/tmp/b.txt", "/tmp/c.xls")
+        Assert.Equal({"/tmp/a.csv", "/tmp/b.txt"}, list.Items.Cast(Of String)())
+        Assert.Equal(" CSV以外はドロップできません", Ctl(Of StatusBar)(form, "stStatus").Text)
+        CallPrivate(form, "btnReset_Click", form, EventArgs.Empty)
+        Assert.Empty(list.Items)
+    End Sub
+
+    <Fact>
     Sub G3_Format0_SearchFindsTheFaxOnTheShopPage()
         Load(0, Row("山田商店", "03-1234-5678"), Row("みどり花店", "06-6987-6543"), Row("港屋", "045-222-3333"), Row("既知", "03-0000-1111", "03-0000-1112"))
         Dim urls As List(Of String()) = Query(db, "select url, status, has_fax from t_data order by id_data")

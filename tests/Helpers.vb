@@ -46,6 +46,14 @@ Module Helpers
         Return file
     End Function
 
+    ''' <summary>Drops files on the form's file list, as a drag from a file manager does.</summary>
+    Function Drop(ByVal form As Form, ByVal ParamArray files As String()) As ListBox
+        Dim list As ListBox = Ctl(Of ListBox)(form, "listBoxFiles")
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, files), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)
+        CallPrivate(form, "listBox_DragDrop", list, form, e)
+        Return list
+    End Function
+
     ''' <summary>The program folder (the build output), where the template databases lie.</summary>
     Function ProgramFolder() As String
         Return Path.GetDirectoryName(GetType(Helpers).Assembly.Location)
