@@ -58,6 +58,13 @@ Public Class GetFaxTests
         Ctl(Of Timer)(form, "tmTimer1").Stop()
     End Sub
 
+    ''' <summary>After a refused registration: no product, no key, the unregistered title.</summary>
+    Private Sub AssertUnregistered()
+        Assert.Equal(0, license.productId)
+        Assert.Equal("", license.key)
+        Assert.EndsWith("無料版（未登録）", form.Text)
+    End Sub
+
     Private Function Save() As String()
         Dim out As String = Path.Combine(folder, "out.csv")
         CallPrivate(form, "saveDataToFileJet", out, False, False)
@@ -165,9 +172,7 @@ Public Class GetFaxTests
             CallPrivate(form, "btnRegistFree_Click", form, EventArgs.Empty)
             Assert.Equal(4, d.Seen.Count)
         End Using
-        Assert.Equal(0, license.productId)
-        Assert.Equal("", license.key)
-        Assert.EndsWith("無料版（未登録）", form.Text)
+        AssertUnregistered()
     End Sub
 
     <Fact>
@@ -176,9 +181,7 @@ Public Class GetFaxTests
         Using New DialogAnswerer(Press("OK"))
             CallPrivate(form, "btnRegistUser_Click", form, EventArgs.Empty)
         End Using
-        Assert.Equal(0, license.productId)
-        Assert.Equal("", license.key)
-        Assert.EndsWith("無料版（未登録）", form.Text)
+        AssertUnregistered()
     End Sub
 
     <Fact>
