@@ -1,7 +1,8 @@
 ' Stand-in for Internet Explorer's automation object (CreateObject("InternetExplorer.Application"))
 ' and for the SHDocVw and mshtml interop types that IeWrapper uses, with only the members called.
-' It loads each page it is sent to through WebClient (so http_proxy applies), writes the address
-' on standard output, and raises DownloadComplete and DocumentComplete with ReadyState complete.
+' It writes each address it is sent to on standard output and returns at once, as the browser
+' does; a thread of its own loads the page through WebClient (so http_proxy applies), then sets
+' the document and ReadyState complete and raises DownloadComplete and DocumentComplete.
 ' There is no renderer and no script engine.
 Imports System.Net
 Imports System.Runtime.InteropServices
@@ -53,6 +54,7 @@ Public Class InternetExplorerStandIn
     Private sLocation As String = ""
     Private state As SHDocVw.tagREADYSTATE = SHDocVw.tagREADYSTATE.READYSTATE_UNINITIALIZED
     Private oDocument As HtmlDocumentStandIn
+    Private nNavigation As Integer
 
     Public ReadOnly Property HWND As Integer Implements SHDocVw.WebBrowser.HWND
         Get
@@ -86,14 +88,24 @@ Public Class InternetExplorerStandIn
 
     Public Sub Navigate2(ByRef URL As Object) Implements SHDocVw.WebBrowser.Navigate2
         Console.WriteLine("browser: open " & CStr(URL))
-        sLocation = CStr(URL)
+        Dim sUrl As String = CStr(URL)
+        sLocation = sUrl
         state = SHDocVw.tagREADYSTATE.READYSTATE_LOADING
-        ' Loaded on a pool thread: a caller on the UI thread would otherwise deadlock Mono's
-        ' HttpWebRequest, whose continuations go to the UI thread's synchronization context.
-        oDocument = New HtmlDocumentStandIn(Threading.Tasks.Task.Run(Function() Load(sLocation)).Result)
-        state = SHDocVw.tagREADYSTATE.READYSTATE_COMPLETE
-        RaiseEvent DownloadComplete()
-        RaiseEvent DocumentComplete(Me, URL)
+        Dim nThis As Integer = Threading.Interlocked.Increment(nNavigation)
+        ' The caller is not held while the page loads: a link clicked on the UI thread would
+        ' otherwise wait for HttpWebRequest while other threads wait for the UI thread.
+        Dim loader As New Threading.Thread(
+            Sub()
+                Dim html As String = Load(sUrl)
+                ' A later navigation replaces this one, as in the browser.
+                If nThis <> nNavigation Then Return
+                oDocument = New HtmlDocumentStandIn(html)
+                state = SHDocVw.tagREADYSTATE.READYSTATE_COMPLETE
+                RaiseEvent DownloadComplete()
+                RaiseEvent DocumentComplete(Me, CObj(sUrl))
+            End Sub)
+        loader.IsBackground = True
+        loader.Start()
     End Sub
 
     Private Shared Function Load(ByVal url As String) As String
@@ -111,6 +123,7 @@ Public Class InternetExplorerStandIn
 
     Public Sub Quit() Implements SHDocVw.WebBrowser.Quit
         Visible = False
+        Threading.Interlocked.Increment(nNavigation)
         oDocument = Nothing
     End Sub
 End Class
