@@ -106,12 +106,12 @@ Public Class GetFaxTests
 
     <Fact>
     Sub G4_TwoStep_TheReplyCarriesTheFaxOrSendsTheRowOnToTheSearch()
-        Load(1, "浪速商会,06-6123-4567", "山田商店,03-1234-5678", "港屋,045-222-3333")
+        Load(1, "浪速商会,06-6123-4567,大阪,本店", "山田商店,03-1234-5678", "港屋,045-222-3333")
         Assert.StartsWith("http://203.0.113.10/getfax.php?tel=06-6123-4567&id=getfax&", Query(db, "select url from t_data order by id_data")(0)(0))
         RunSearch()
-        Assert.Equal({"""浪速商会"",""06-6123-4567"",""06-6123-4568""", """山田商店"",""03-1234-5678"",""03-1234-5679""", """港屋"",""045-222-3333"","""""}, Save())
+        Assert.Equal({"""浪速商会"",""06-6123-4567"",""06-6123-4568"",""大阪"",""本店""", """山田商店"",""03-1234-5678"",""03-1234-5679""", """港屋"",""045-222-3333"","""""}, Save())
         Ctl(Of ComboBox)(form, "cmbFormat").SelectedIndex = 2
-        Assert.Equal("""06-6123-4567"",""06-6123-4568""", Save()(0))
+        Assert.Equal("""06-6123-4567"",""06-6123-4568"",""大阪"",""本店""", Save()(0))
     End Sub
 
     <Fact>

@@ -823,7 +823,7 @@ Public Class Form1
         cm.Parameters.Add(New SQLiteParameter("@comment", ""))
         cm.Parameters.Add(New SQLiteParameter("@genre", ""))
         cm.Parameters.Add(New SQLiteParameter("@MapURL", ""))
-        cm.Parameters.Add(New SQLiteParameter("@others", ""))
+        cm.Parameters.Add(New SQLiteParameter("@others", DbType.Binary))
         cm.Parameters.Add(New SQLiteParameter("@filename", ""))
         cm.Parameters.Add(New SQLiteParameter("@flag_save", ""))
         cm.Parameters.Add(New SQLiteParameter("@url", ""))
@@ -1048,7 +1048,7 @@ Public Class Form1
                     cm.Parameters("@comment").Value = strComment
                     cm.Parameters("@genre").Value = strGenre
                     cm.Parameters("@MapURL").Value = strMapURL
-                    cm.Parameters("@others").Value = strOthers
+                    cm.Parameters("@others").Value = Encoding.GetEncoding(932).GetBytes(strOthers)
                     cm.Parameters("@filename").Value = sFilename
                     cm.Parameters("@flag_save").Value = 1
                     cm.Parameters("@url").Value = strURL
