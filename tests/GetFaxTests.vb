@@ -283,4 +283,25 @@ Public Class GetFaxTests
         End Try
         Assert.Contains("browser: open http://www.vendor.example/news/twostep.html", console.ToString())
     End Sub
+
+    <Fact>
+    Sub NewsLabel_RotatingOffAFocusedLink_LetsTheFocusMoveOn()
+        Dim window As New Form, label As New LinkLabel With {.Width = 400}, other As New Button With {.Top = 40}
+        window.Controls.AddRange({label, other})
+        window.Show()
+        Try
+            Dim rotate As New LinkedLabelRotate(label, 0, 5, "既定")
+            rotate.setInterval(0)
+            rotate.changeLabel()
+            Assert.True(label.Focus())
+            rotate.changeLabel()
+            rotate.changeLabel()
+            Assert.Equal("スタンドインサーバーからのメッセージです。", label.Text)
+            Assert.True(other.Focus())
+            Assert.True(label.Focus())
+            Assert.True(other.Focus())
+        Finally
+            window.Dispose()
+        End Try
+    End Sub
 End Class

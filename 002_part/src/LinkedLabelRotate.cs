@@ -1,5 +1,6 @@
 using System;
 using System.Net;
+using System.Reflection;
 using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Windows.Forms;
@@ -370,6 +371,14 @@ public class LinkedLabelRotate
 
 	private void ClearLink()
 	{
+		// Mono's LinkLabel keeps the index of its focused link (set by a click) when its links are
+		// cleared, and reads it later in the new, shorter list; -1 leaves no link focused. .NET's
+		// LinkLabel has no such field, so nothing is set there.
+		FieldInfo oFocusedIndex = typeof(LinkLabel).GetField("focused_index", BindingFlags.Instance | BindingFlags.NonPublic);
+		if (oFocusedIndex != null)
+		{
+			oFocusedIndex.SetValue(oLinkedLabel, -1);
+		}
 		oLinkedLabel.Links.Clear();
 	}
 
