@@ -125,6 +125,8 @@ public class LinkedLabelRotate
 			NewLateBinding.LateCall(this.oIEforLabel, null, "Navigate", args, null, null, CopyBack, true);
 			if (CopyBack[0])
 				sURL = (string)Conversions.ChangeType(RuntimeHelpers.GetObjectValue(args[0]), typeof(string));
+			// Shown only once the page was opened, so a browser that failed is left alone.
+			NewLateBinding.LateSet(this.oIEforLabel, null, "Visible", new object[] { true }, null, null);
 		}
 		catch (Exception ex)
 		{
@@ -147,7 +149,6 @@ public class LinkedLabelRotate
 		}
 		// Reset so that the next click again gets one retry.
 		this.bIsSecondError = false;
-		NewLateBinding.LateSet(this.oIEforLabel, null, "Visible", new object[] { true }, null, null);
 	}
 
 
@@ -158,6 +159,9 @@ public class LinkedLabelRotate
 			&& (uri.Scheme == Uri.UriSchemeHttp || uri.Scheme == Uri.UriSchemeHttps);
 	}
 
+	// One callback at a time: startTimer and then resetPeriod start two at once, and the second
+	// would fail on the first's links and drop a message from the rotation.
+	[MethodImpl(MethodImplOptions.Synchronized)]
 	private void changeLabelCallback(System.Object state)
 	{
 		// ラベルを変更する
@@ -187,12 +191,15 @@ public class LinkedLabelRotate
 		{
             ProjectData.SetProjectError(ex);
 			System.Exception exException = ex;
-			// Each failure removes the last entry from the rotation and retries, until only one
-			// message is left.
+			// Each failure moves the last entry into the failed one's place, shortens the rotation
+			// by one and retries, until only one message is left. The retry has already moved the
+			// rotation on, so the increment below is taken back.
 			if (nMessages > 1)
 			{
+				asMessages[nNowShowing % nMessages] = asMessages[nMessages - 1];
 				nMessages -= 1;
 				changeLabel();
+				nNowShowing -= 1;
 			}
 
             ProjectData.ClearProjectError();
