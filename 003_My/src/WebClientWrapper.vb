@@ -107,8 +107,8 @@ Public Class WebClientWrapper : Implements IDisposable
                 shoot -= 1
             End While
             ' shoot reaches 0 only when the wait ran out. A timeout aborts the worker and waits
-            ' for it to end before flagging the error. Html and Exception keep whatever values
-            ' were there before.
+            ' for it to end before flagging the error; an abort during the fetch leaves Html and
+            ' Exception empty.
             If shoot < 1 Then
                 'タイムアウトになった場合
                 threadA.Abort()
@@ -170,10 +170,15 @@ Public Class WebClientWrapper : Implements IDisposable
                 Application.DoEvents()
                 shoot -= 1
             End While
-            ' Unlike openUrl, a timeout here only sets ErrorFlag. The worker keeps running and can
-            ' later overwrite Html, ErrorFlag and BusyBrowser.
+            ' As in openUrl, a timeout aborts the worker and waits for it to end before flagging
+            ' the error, so a late reply can't overwrite Html, ErrorFlag and BusyBrowser.
             If shoot < 1 Then
                 'タイムアウトになった場合
+                threadA.Abort()
+                Do While threadA.IsAlive
+                    System.Threading.Thread.Sleep(100)
+                    Application.DoEvents()
+                Loop
                 ErrorFlag = True
             End If
         End If
@@ -239,9 +244,11 @@ Public Class WebClientWrapper : Implements IDisposable
     End Function
 
     Private Sub ThreadMethod()
-        ' Returns before AfterDownloadComplete and before clearing BusyBrowser, so for these URLs
-        ' isBusy stays True until reset.
-        If Url = "about:blank" OrElse Url = "" Then Exit Sub
+        ' Returns before AfterDownloadComplete; BusyBrowser is cleared as after a download.
+        If Url = "about:blank" OrElse Url = "" Then
+            If Me.ResetBusyAfterDownload Then BusyBrowser = False
+            Exit Sub
+        End If
         '非同期でWebからファイルを読み込む
         BusyThread = True
         Try
@@ -282,6 +289,12 @@ Public Class WebClientWrapper : Implements IDisposable
         Catch ex As WebException
             Html = Nothing
             Exception = ex
+            ErrorFlag = True
+        Catch ex As Exception
+            ' Any other failure (an unknown encoding name, a POST without resetQuery, a request
+            ' while the shared client is busy) is an error without a WebException.
+            Html = Nothing
+            Exception = Nothing
             ErrorFlag = True
         Finally
             BusyThread = False
@@ -422,15 +435,14 @@ Public Class WebClientWrapper : Implements IDisposable
         If Not Me.disposedValue Then
             '独自の終了処理
             Try
-                ' The WebClient is disposed only on this path, when the worker is still running.
                 If threadA IsNot Nothing AndAlso _
                    threadA.IsAlive Then
                     ' スレッドAがまだ動いている場合は kill してやる
                     threadA.Abort()
-                    ' WebClientをdispose
-                    Me.wc.Dispose()
-                    Me.wc = Nothing
                 End If
+                ' WebClientをdispose
+                Me.wc.Dispose()
+                Me.wc = Nothing
             Catch ex As Exception
                 'エラーはスルー
             End Try
