@@ -86,6 +86,40 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
+    Sub D4_DatabaseFailsToOpenWhileWriting_RetryWritesTheFile()
+        Dim a As String = WriteList(folder, "a.csv", Row("山田商店", "03-1234-5678", "", "東京都"))
+        Load(a)
+        Dim outDir As String = Path.Combine(folder, "out")
+        Directory.CreateDirectory(outDir)
+        SetMember(form, "sFileMdb", Path.Combine(folder, "missing", "kgdd.tmp"))
+        Using New DialogAnswerer(Sub(f)
+                                     SetMember(form, "sFileMdb", db)
+                                     Press("Retry")(f)
+                                 End Sub)
+            CallPrivate(form, "saveDataToFileSQLite", a, outDir, False, True)
+        End Using
+        Assert.Single(File.ReadAllLines(Path.Combine(outDir, "a.csv")))
+    End Sub
+
+    <Fact>
+    Sub D3_ReadingFailsInTheDatabase_TheErrorShows_NoRowIsCounted()
+        Query(db, "create trigger refuse before insert on t_data when new.tel='045-222-3333' begin select raise(abort, 'refused'); end")
+        Dim a As String = WriteList(folder, "a.csv", Row("山田商店", "03-1234-5678", "", "東京都"), Row("港屋", "045-222-3333", "", "横浜市"))
+        Using d As New DialogAnswerer(Press("Cancel"))
+            Assert.False(CBool(CallPrivate(form, "copyFile2Mdb", a)))
+            Assert.Single(d.Seen)
+        End Using
+        Assert.Equal(0, GetMember(form, "nTarget"))
+    End Sub
+
+    <Fact>
+    Sub D1_NewsLabelClickedBeforeTheMessagesArrive_DoesNothing()
+        Dim label As LinkLabel = Ctl(Of LinkLabel)(form, "llbMessage")
+        CallPrivate(form, "llbMessage_LinkClicked", label, New LinkLabelLinkClickedEventArgs(label.Links(0)))
+        Assert.True(label.LinkVisited)
+    End Sub
+
+    <Fact>
     Sub D5_Formats1And2_LockCriteriaAndWriteNameTelOrTelOnly()
         Dim list As String = WriteList(folder, "np.csv", "山田商店,03-1234-5678,メモ", "山田商店,03-1234-5678")
         Dim cmb As ComboBox = Ctl(Of ComboBox)(form, "cmbFormat")

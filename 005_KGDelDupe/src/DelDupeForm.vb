@@ -74,7 +74,7 @@ Public Class DelDupeForm
         cmbFormat.SelectedIndex = 0 ' 既定値（タウン検索）をセット
         ' This is a foreground thread, so the process stays alive until ThreadMethod returns.
         ' llrLinkLabel is assigned on this thread and can still be Nothing while the form is
-        ' already in use.
+        ' already in use; its users check for that.
         Dim oThread As New Thread(AddressOf ThreadMethod) ' ネット上の設定ファイルを読み込む別スレッドを開始
         oThread.Start()
     End Sub
@@ -364,7 +364,8 @@ Public Class DelDupeForm
     ' リンクラベルがクリックされた時の処理（Webページを開く）
     Private Sub llbMessage_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles llbMessage.LinkClicked
         llbMessage.LinkVisited = True
-        llrLinkLabel.clickLabel(CStr(e.Link.LinkData))
+        ' The start-up thread may not have made llrLinkLabel yet.
+        If Not llrLinkLabel Is Nothing Then llrLinkLabel.clickLabel(CStr(e.Link.LinkData))
     End Sub
 
     ' ファイルの中身を1行ずつSQLiteに書く
@@ -464,8 +465,10 @@ Public Class DelDupeForm
         Dim nLineRead As Integer = 0
 
         ' One transaction per file, so all rows of a file are committed together at the end. An
-        ' exception outside the per-row handlers rolls back every row of that file, while nTarget
-        ' keeps the count it had already added; the method still returns True.
+        ' exception outside the per-row handlers rolls back every row of that file, takes them out
+        ' of nTarget again and shows the error: Retry reads the file again, Cancel stops the run
+        ' and returns False.
+        Dim nTargetBefore As Integer = nTarget
         Dim tranInsert As SQLiteTransaction = oSQLiteConnection.BeginTransaction
         Try
             Do While oReader.ReadNextRecord
@@ -686,6 +689,13 @@ Public Class DelDupeForm
             tranInsert.Commit()
         Catch ex As System.Exception
             tranInsert.Rollback()
+            nTarget = nTargetBefore
+            bStop = (errorMessage(ex) = DialogResult.Cancel)
+            If Not bStop Then
+                Return copyFile2Mdb(sFilename)
+            Else
+                Return False
+            End If
         Finally
             tranInsert.Dispose()
             tranInsert = Nothing
@@ -1157,6 +1167,8 @@ Public Class DelDupeForm
             oSQLiteConnection.Open()
             oSQLiteCommand = oSQLiteConnection.CreateCommand
         Catch ex As System.Exception
+            ' Retry closes what is open and writes the file again from the start, as the writer
+            ' has already emptied it.
             If DialogResult.Retry = errorMessage(ex) Then
                 If Not oSQLiteConnection Is Nothing Then
                     oSQLiteConnection.Dispose()
@@ -1164,6 +1176,7 @@ Public Class DelDupeForm
                 If Not swWriter Is Nothing Then
                     swWriter.Close()
                 End If
+                saveDataToFileSQLite(sFilename, sFolder, bAppend, bOnlyThisFile)
                 Exit Sub
             Else
                 bStop = True
@@ -1230,13 +1243,20 @@ Public Class DelDupeForm
                 swWriter.Close()
                 bRetryable = True
             Catch ex As System.Exception
-                ' Cancel ends the loop without saving; OK runs the query again.
+                ' The reader and the file are closed first. Cancel ends the loop without saving; OK
+                ' writes the file again through a new call, and then ends the loop.
+                If Not sdrReader Is Nothing Then sdrReader.Close()
+                swWriter.Close()
                 bRetryable = (System.Windows.Forms.DialogResult.Cancel = _
                     MessageBox.Show(sFilename & "と同じ名前のものが使用中の可能性があります。" & _
                     ControlChars.Lf & "使用中のファイルを閉じて[OK]ボタンをクリックしてください。" & _
                     ControlChars.Lf & _
                     "[キャンセル]ボタンをクリックすると保存しません。", "保存に失敗しました", _
                     MessageBoxButtons.OKCancel, MessageBoxIcon.Warning))
+                If Not bRetryable Then
+                    saveDataToFileSQLite(sFilename, sFolder, bAppend, bOnlyThisFile)
+                    bRetryable = True
+                End If
             End Try
         Loop Until bRetryable
 
