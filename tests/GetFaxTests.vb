@@ -129,6 +129,34 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
+    Sub G6_MergeProgramMissing_AskedForAndCancelSearchesWithoutMerging()
+        CallPrivate(form, "redimWebClient", 11)
+        Ctl(Of ComboBox)(form, "cmbFormat").SelectedIndex = 0
+        Ctl(Of CheckBox)(form, "chkDelDupe").Checked = True
+        Ctl(Of ListBox)(form, "listBoxFiles").Items.Add(WriteList(folder, "list.csv", Row("山田商店", "03-1234-5678")))
+        license.PathDelDupe = NewFolder()
+        Using d As New DialogAnswerer(Press("OK"), Press("Cancel"))
+            CallPrivate(form, "btnExec_Click", form, EventArgs.Empty)
+            Assert.StartsWith("外部プログラムが見つかりませんでした", d.Seen.Last())
+        End Using
+        Assert.True(Ctl(Of Timer)(form, "tmTimer1").Enabled)
+        Assert.Equal(" FAX番号を検索しています...", Ctl(Of StatusBar)(form, "stStatus").Text)
+    End Sub
+
+    <Fact>
+    Sub G3_ReadingFailsInTheDatabase_TheErrorShows_NoRowIsCounted()
+        Query(db, "create trigger refuse before insert on t_data when new.tel='045-222-3333' begin select raise(abort, 'refused'); end")
+        Ctl(Of ComboBox)(form, "cmbFormat").SelectedIndex = 0
+        Dim list As String = WriteList(folder, "list.csv", Row("山田商店", "03-1234-5678"), Row("港屋", "045-222-3333"))
+        Using d As New DialogAnswerer(Press("Cancel"))
+            Assert.False(CBool(CallPrivate(form, "copyFile2Mdb", list)))
+            Assert.Single(d.Seen)
+        End Using
+        Assert.Equal(0, GetMember(form, "nTarget"))
+        Assert.Empty(Query(db, "select id_data from t_data"))
+    End Sub
+
+    <Fact>
     Sub G7_StopQuestion_CancelGoesOn_YesKeepsTheRunForResuming()
         Ctl(Of Button)(form, "btnExec").Text = "中止(&S)"
         Dim search As Timer = Ctl(Of Timer)(form, "tmTimer1")
@@ -248,10 +276,56 @@ Public Class GetFaxTests
                     End Function
         Assert.Equal({"03-1234-5679", 13}, check(" fax 03-1234-5679", "03-1234-5679", 99999))
         Assert.Equal({"", 10}, check(" fax 03-1234-5679", "03-1234-5679", 10))
-        Assert.Equal({"", 13}, check(" tel 03-1234-5679", "03-1234-5679", 99999))
+        ' A rejected candidate leaves the distance, so a farther fax can still win.
+        Assert.Equal({"", 99999}, check(" tel 03-1234-5679", "03-1234-5679", 99999))
         Assert.Equal({"03-1234-5679", 21}, check(" fax" & New String(" "c, 9) & "03-1234-5679", "03-1234-5679", 99999))
-        Assert.Equal({"", 18}, check(New String(" "c, 10) & "03-1234-5679", "03-1234-5679", 99999))
+        Assert.Equal({"", 99999}, check(New String(" "c, 10) & "03-1234-5679", "03-1234-5679", 99999))
         Assert.Equal({"", 99999}, check(" 0312345679", "0312345679", 99999))
+    End Sub
+
+    <Fact>
+    Sub Rules_Scrape_FindsTheMailNearALaterAtSign()
+        Dim wc As New WebClientEx(0, 0, False)
+        SetMember(wc, "Url", CStr(CallPrivate(form, "makeUrl", "みなと文具店", "03-4444-5555", "", "", False)) & "+-npid=7")
+        CallPrivate(wc, "yahooAPI", "<ResultSet xmlns=""urn:yahoo:jp:srch"" totalResultsReturned=""1""><Result><Url>http://shops.example/shop_e.html</Url></Result></ResultSet>")
+        Assert.Equal({"03-4444-5556", "shop@minato-bungu.example.jp"}, {wc.sFax, wc.sMail})
+    End Sub
+
+    <Fact>
+    Sub WebClient_FailedEmptyOrLateRequests_EndAsErrorsAndNotBusy()
+        ' An encoding name that does not exist is an error of the request, not of the program.
+        Dim wc As New WebClientSimple()
+        wc.openUrl_SingleThread("http://203.0.113.10/app/getMessages.cgi?r=0&p=5", "no-such-encoding")
+        Assert.True(wc.isError())
+        Assert.False(wc.isBusy())
+        wc.openUrl("")
+        Dim until As Date = Now.AddSeconds(5)
+        Do While wc.isBusy() AndAlso Now < until
+            Threading.Thread.Sleep(50)
+        Loop
+        Assert.False(wc.isBusy())
+
+        ' A POST answered only after the timeout stays a timeout.
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim server As New Threading.Thread(Sub()
+                                               Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                                                   Threading.Thread.Sleep(2500)
+                                                   Dim reply As Byte() = Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "late")
+                                                   client.GetStream().Write(reply, 0, reply.Length)
+                                               End Using
+                                           End Sub) With {.IsBackground = True}
+        server.Start()
+        Dim post As New WebClientSimple()
+        post.setTimeoutSec(1)
+        CType(GetMember(post, "wc"), Net.WebClient).Proxy = Nothing
+        post.resetQuery()
+        post.addQuery("r", "0")
+        post.postQuery_SingleThread("http://127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port & "/", "UTF-8")
+        Threading.Thread.Sleep(3000)
+        Assert.True(post.isError())
+        Assert.Null(post.getHtml())
+        listener.Stop()
     End Sub
 
     <Fact>

@@ -316,10 +316,12 @@ Public Class Form1
                             cm_upd.ExecuteNonQuery()
                         End While
 
-                        ' Any failure rolls back the status recalculation and every URL together.
+                        ' Any failure rolls back the status recalculation and every URL together,
+                        ' and shows the error.
                         tx.Commit()
                     Catch ex As Exception
                         tx.Rollback()
+                        MessageBox.Show(ex.Message & vbNewLine & ex.StackTrace)
                     Finally
                         tx.Dispose()
                         tx = Nothing
@@ -616,7 +618,9 @@ Public Class Form1
                 If chkDelDupe.Checked AndAlso cmbFormat.SelectedIndex = 0 AndAlso Not bIsResume Then
                     '名寄せ処理
                     stStatus.Text = " 名寄せしています..."
-                    hProcess = Process.Start(license.PathDelDupe & "\KG-DelDupe.exe", "/gf")
+                    ' A missing KG-DelDupe.exe asks for its folder (kept in PathDelDupe), opens the
+                    ' help page, or searches without merging.
+                    hProcess = executeProgram(license.PathDelDupe, "KG-DelDupe.exe", "名寄せプログラム（KG-DelDupe.exe）が見つかりませんでした。" & vbNewLine & vbNewLine & "　は　い　：インストールしたフォルダを選択します。" & vbNewLine & "　いいえ　：名寄せの説明ページを開きます。" & vbNewLine & "キャンセル：名寄せせずに検索します。", "http://www.vendor.example/81.html", "/gf")
                     If Not hProcess Is Nothing Then
                         Me.Enabled = False
                         ' DoEvents keeps messages flowing while the code waits for the process to
@@ -709,7 +713,7 @@ Public Class Form1
             Select Case MessageBox.Show(Me, message, "外部プログラムが見つかりませんでした", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Information)
                 Case DialogResult.Yes
                     folder = getPath(folder)
-                    Return executeProgram(folder, program, message, url, "")
+                    Return executeProgram(folder, program, message, url, args)
                 Case DialogResult.No
                     llrLinkLabel.clickLabel(url)
                 Case DialogResult.Cancel
@@ -765,7 +769,8 @@ Public Class Form1
     '
     Private Function copyFile2Mdb(ByVal sFilename As String) As Boolean
         ' Reads one CSV file without a header row into t_data, in one transaction per file, and
-        ' counts searchable rows in nTarget. The Abort and Ignore exits return False.
+        ' counts searchable rows in nTarget. The Abort and Ignore exits, and a failed insert, return
+        ' False.
         Dim cm As New System.Data.SQLite.SQLiteCommand
         Dim co As New System.Data.SQLite.SQLiteConnection
         Dim strName, strTel, strDenryaku, strFax, strZip, strAddress As String
@@ -775,6 +780,7 @@ Public Class Form1
         Dim nStatus As Integer
         Dim nHasFax As String
         Dim nReadCount As Integer = 0
+        Dim nTargetBefore As Integer = nTarget
 
         Dim oReader As LumenWorks.Framework.IO.Csv.CsvReader = Nothing
         Dim sr As System.IO.StreamReader
@@ -831,8 +837,9 @@ Public Class Form1
         cm.Parameters.Add(New SQLiteParameter("@has_fax", ""))
         cm.Parameters.Add(New SQLiteParameter("@date_insert", ""))
 
-        ' A failure rolls back every row of this file. Exits for a stop, the free limit or a
-        ' closed form still commit the rows read so far.
+        ' A failure rolls back every row of this file, takes them out of nTarget again and shows
+        ' the error: Retry reads the file again, Cancel stops the run and returns False. Exits for
+        ' a stop, the free limit or a closed form still commit the rows read so far.
         Dim tran As SQLiteTransaction = co.BeginTransaction
 
         Try
@@ -1072,6 +1079,10 @@ Public Class Form1
             End With
         Catch ex As Exception
             tran.Rollback()
+            nTarget = nTargetBefore
+            bStop = (errorMessage(ex) = DialogResult.Cancel)
+            If Not bStop Then Return copyFile2Mdb(sFilename)
+            Return False
         Finally
             tran.Dispose()
 
@@ -1162,9 +1173,7 @@ Public Class Form1
         ' the save again on the next start.
         license.SaveComplete = False
 
-        ' Encoding.Default is the system ANSI code page, not the explicit Shift_JIS used for
-        ' reading.
-        Dim sw As New System.IO.StreamWriter(Path.Combine(sFolder, Path.GetFileName(sFilename)), bAppend, System.Text.Encoding.Default)
+        Dim sw As System.IO.StreamWriter = Nothing
 
         dbCommon.setDBObjects(co, cmSelect, sFileMdb)
         co2 = co
@@ -1182,6 +1191,9 @@ Public Class Form1
             whereClause &= " order by id_data"
 
             Try
+                ' Encoding.Default is the system ANSI code page, not the explicit Shift_JIS used for
+                ' reading. The file is opened in each try, so a retry without bAppend writes it anew.
+                sw = New System.IO.StreamWriter(Path.Combine(sFolder, Path.GetFileName(sFilename)), bAppend, System.Text.Encoding.Default)
                 '基本はCSVファイル
                 cmSelect.CommandText = "SELECT * FROM t_data WHERE flag_save=1" & whereClause
 
@@ -1242,7 +1254,10 @@ Public Class Form1
                 sw.Close()
                 bIsDone = True
             Catch ex As Exception
-                ' OK tries the write again; Cancel gives up the save.
+                ' The reader and the file are closed; OK tries the write again, Cancel gives up the
+                ' save.
+                If dr IsNot Nothing Then dr.Close()
+                If sw IsNot Nothing Then sw.Close()
                 bIsDone = (Windows.Forms.DialogResult.Cancel = MessageBox.Show(Me, sFilename & "と同じ名前のものが使用中の可能性があります。" & vbLf & "使用中のファイルを閉じて[OK]ボタンをクリックしてください。" & vbLf & "[キャンセル]ボタンをクリックすると保存しません。", "保存に失敗しました", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation))
             End Try
         Loop While Not bIsDone
@@ -1369,9 +1384,13 @@ Public Class Form1
             If Not wcWebClient(i).isBusy AndAlso Not wcWebClient(i).getUrl = "" Then
 
                 ' A client that reached the search limit halts the whole run. If the run is
-                ' already paused (the button reads 再開), the tick returns with the timers stopped.
+                ' already paused (the button reads 再開), the tick closes the database and returns
+                ' with the timers stopped.
                 If wcWebClient(i).bIsLimitExceeded Then
                     If btnExit.Text = "再開(&R)" Then
+                        dbCommon.cleanUpDBObjects(co, cm)
+                        dbCommon.cleanUpDBObjects(co, cm_resp, dr_tg)
+                        dbCommon.cleanUpDBObjects(co, cm_call, dr_br)
                         Exit Sub
                     End If
 
@@ -1861,6 +1880,7 @@ Public Class Form1
                     End While
                     dr.Close()
                 Catch ex As Exception
+                    MessageBox.Show(Me, ex.Message, "保存に失敗しました", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Finally
                     dr = Nothing
                     dbCommon.cleanUpDBObjects(co, cm, dr)

@@ -19,7 +19,7 @@ Public Class WebClientEx
     Public bIsLimitExceeded As Boolean = False
     Private bCommercialVersion As Boolean = False
     Sub New(ByVal id As Integer, ByVal gap As Long, ByVal commercial As Boolean)
-        idClient = id : gap = gap : setCommercial(commercial)
+        idClient = id : nGap = gap : setCommercial(commercial)
     End Sub
     Public Sub setCommercial(ByVal commercial As Boolean)
         bCommercialVersion = commercial
@@ -105,7 +105,8 @@ Public Class WebClientEx
         Dim s_r, r2 As Match, point As String, nDistance_new As Integer
         Dim myXmlDoc As New XmlDocument
         sPoint = ""
-        ' 99999 is the "no candidate" distance; checkValidate replaces it with any smaller offset.
+        ' 99999 is the "no candidate" distance; checkValidate replaces it with an accepted
+        ' candidate's offset.
         nDistance = 99999
         sName = "" : sFax = ""
         sMail = "" : sUrl = "" : sNextUrl = ""
@@ -270,9 +271,9 @@ Public Class WebClientEx
                 While i < pageText.IndexOf("@", i)
                     If i + 63 < pageText.IndexOf("@", i) Then
                         Try
-                            point = pageText.Substring(i + pageText.IndexOf("@", i) - 63, 128)
+                            point = pageText.Substring(pageText.IndexOf("@", i) - 63, 128)
                         Catch ex As Exception
-                            point = pageText.Substring(i + pageText.IndexOf("@", i) - 63)
+                            point = pageText.Substring(pageText.IndexOf("@", i) - 63)
                         End Try
                     Else
                         Try
@@ -281,7 +282,8 @@ Public Class WebClientEx
                             point = pageText.Substring(i)
                         End Try
                     End If
-                    i = pageText.IndexOf("@", i)
+                    ' The next pass looks from just after this '@', so each '@' gets its own window.
+                    i = pageText.IndexOf("@", i) + 1
 
                     r2 = Regex.Match(point, "(([a-z0-9][a-z0-9_\-\.\+]*)@([a-z0-9][a-z0-9\.\-]{0,63}\.(com|org|net|biz|info|name|net|[a-z]{2,4})))")
                     While r2.Success
@@ -316,7 +318,8 @@ Public Class WebClientEx
 
     ''' <summary>
     ''' Offers maybe_fax as a candidate. kanyusha is its last four digits and sText is the text
-    ''' after the phone number. The smallest offset across calls wins through distance.
+    ''' after the phone number. The accepted candidate with the smallest offset across calls wins
+    ''' through distance; a rejected one leaves fax and distance as they were.
     ''' </summary>
     Private Sub checkValidate(sText As String, kanyusha As String, maybe_fax As String, ByRef fax As String, ByRef distance As Integer)
         Dim rx As Match
@@ -342,7 +345,7 @@ Public Class WebClientEx
                     End If
                 End If
             End If
-            If sText.IndexOf(kanyusha) < distance Then
+            If Not maybe_fax = "" AndAlso sText.IndexOf(kanyusha) < distance Then
                 fax = maybe_fax
                 distance = sText.IndexOf(kanyusha)
             End If
