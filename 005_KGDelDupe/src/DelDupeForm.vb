@@ -1167,8 +1167,8 @@ Public Class DelDupeForm
             oSQLiteConnection.Open()
             oSQLiteCommand = oSQLiteConnection.CreateCommand
         Catch ex As System.Exception
-            ' Retry closes what is open and writes the file again from the start, as the writer
-            ' has already emptied it.
+            ' Retry closes what is open and writes the file through a new call; a file the writer
+            ' opened for overwriting would otherwise stay empty.
             If DialogResult.Retry = errorMessage(ex) Then
                 If Not oSQLiteConnection Is Nothing Then
                     oSQLiteConnection.Dispose()
