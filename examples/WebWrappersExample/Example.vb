@@ -1,4 +1,4 @@
-' Example of the 003_My library, which no program calls this way: IeWrapper drives the browser
+' Example of the WebWrappers library, which no program calls this way: IeWrapper drives the browser
 ' (open a page, wait while busy, read the page, run a script, show and hide the window), and
 ' WebClientWrapper sends a form by POST. Start: ./start.sh WebWrappersExample (needs a display).
 Imports System.Windows.Forms
