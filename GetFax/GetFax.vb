@@ -3,7 +3,6 @@ Imports System.Web
 Imports System.Xml
 Imports System.Text
 Imports Microsoft.VisualBasic
-Imports LumenWorks.Framework.IO.Encoding
 
 ''' <summary>
 ''' URL取得機能に特化した、非同期WebClient
