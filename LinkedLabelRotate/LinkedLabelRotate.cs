@@ -18,10 +18,9 @@ public class LinkedLabelRotate
 	private int nMessages;
 	private int nNowShowing;
 	private LinkLabel oLinkedLabel;
-	private System.Object oIEforLabel;
+	private object oIEforLabel;
 	private bool bIsSecondError;
 	private System.Threading.Timer timer;
-	private int nDueTime = -1;
 	private int nPeriod = -1;
 	private int nInterval = 10;
 	private WebException exException = new WebException();
@@ -108,35 +107,24 @@ public class LinkedLabelRotate
 			{
 				this.oIEforLabel = Interaction.CreateObject("InternetExplorer.application", "");
 			}
-			catch (Exception ex)
+			catch (Exception)
 			{
-                ProjectData.SetProjectError(ex);
-				System.Exception exError = ex;
-                ProjectData.ClearProjectError();
 			}
 		}
 
 		try
 		{
-			object[] args;
-			bool[] CopyBack;
-			args = new object[] { sURL };
-			CopyBack = new bool[] { true };
-			NewLateBinding.LateCall(this.oIEforLabel, null, "Navigate", args, null, null, CopyBack, true);
-			if (CopyBack[0])
-				sURL = (string)Conversions.ChangeType(RuntimeHelpers.GetObjectValue(args[0]), typeof(string));
+			NewLateBinding.LateCall(this.oIEforLabel, null, "Navigate", new object[] { sURL }, null, null, null, true);
 			// Shown only once the page was opened, so a browser that failed is left alone.
 			NewLateBinding.LateSet(this.oIEforLabel, null, "Visible", new object[] { true }, null, null);
 		}
 		catch (Exception ex)
 		{
-			ProjectData.SetProjectError(ex);
-			System.Exception exErr = ex;
 			// On the first failure the browser object is discarded and the call is retried once
 			// with a new instance. A second failure shows the error box instead.
 			if (this.bIsSecondError)
 			{
-				System.Windows.Forms.MessageBox.Show("以下のエラーによりブラウザが表示できません。\r\n\r\n" + exErr.Message + "\r\n\r\nしばらくしてからもう一度実行して下さい。", "申し訳ございません", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Hand);
+				MessageBox.Show("以下のエラーによりブラウザが表示できません。\r\n\r\n" + ex.Message + "\r\n\r\nしばらくしてからもう一度実行して下さい。", "申し訳ございません", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 			}
 			else
 			{
@@ -145,7 +133,6 @@ public class LinkedLabelRotate
 				oIEforLabel = null;
 				this.clickLabel(sURL);
 			}
-			ProjectData.ClearProjectError();
 		}
 		// Reset so that the next click again gets one retry.
 		this.bIsSecondError = false;
@@ -162,20 +149,17 @@ public class LinkedLabelRotate
 	// One callback at a time: startTimer and then resetPeriod start two at once, and the second
 	// would fail on the first's links and drop a message from the rotation.
 	[MethodImpl(MethodImplOptions.Synchronized)]
-	private void changeLabelCallback(System.Object state)
+	private void changeLabelCallback(object state)
 	{
 		// ラベルを変更する
 		try
 		{
 			changeLabel();
 		}
-		catch (Exception ex)
+		catch (Exception)
 		{
-            ProjectData.SetProjectError(ex);
-			System.Exception exException = ex;
 			// If changing the label fails, the label is left blank.
 			oLinkedLabel.Text = "";
-            ProjectData.ClearProjectError();
 		}
 	}
 
@@ -187,10 +171,8 @@ public class LinkedLabelRotate
             // The modulo wraps the ever-growing counter onto the current message count.
             setLinkedText(ref oLinkedLabel, asMessages[nNowShowing % nMessages]);
         }
-		catch (Exception ex)
+		catch (Exception)
 		{
-            ProjectData.SetProjectError(ex);
-			System.Exception exException = ex;
 			// Each failure moves the last entry into the failed one's place, shortens the rotation
 			// by one and retries, until only one message is left. The retry has already moved the
 			// rotation on, so the increment below is taken back.
@@ -201,8 +183,6 @@ public class LinkedLabelRotate
 				changeLabel();
 				nNowShowing -= 1;
 			}
-
-            ProjectData.ClearProjectError();
 		}
 		// Runs after success or failure, so the rotation always moves on.
 		nNowShowing += 1;	//すべてインクリメント(リストのため加算してもOK)
@@ -230,11 +210,11 @@ public class LinkedLabelRotate
 				// security software.
 				if (exException.Status == WebExceptionStatus.NameResolutionFailure || exException.Status == WebExceptionStatus.Timeout)
 				{
-					System.Windows.Forms.MessageBox.Show("ノートン インターネットセキュリティ(パーソナル ファイアウォール)などの\r\nセキュリティソフトによって、通信が遮断されている可能性があります。\r\n\r\nお手数ですがセキュリティソフトの設定をご確認ください\r\n(その方法については各ソフトのマニュアルをご覧ください)。", "プログラムがインターネットに接続できませんでした", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Hand);
+					MessageBox.Show("ノートン インターネットセキュリティ(パーソナル ファイアウォール)などの\r\nセキュリティソフトによって、通信が遮断されている可能性があります。\r\n\r\nお手数ですがセキュリティソフトの設定をご確認ください\r\n(その方法については各ソフトのマニュアルをご覧ください)。", "プログラムがインターネットに接続できませんでした", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 				}
 				else
 				{
-					System.Windows.Forms.MessageBox.Show("以下のエラーが発生しました。\r\n\r\n" + exException.Message + "\r\n（ステータスコードは" + Conversions.ToInteger(exException.Status) + "です）" + "\r\n\r\nしばらくしてからもう一度実行して下さい。", "申し訳ございません", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Hand);
+					MessageBox.Show("以下のエラーが発生しました。\r\n\r\n" + exException.Message + "\r\n（ステータスコードは" + (int)exException.Status + "です）" + "\r\n\r\nしばらくしてからもう一度実行して下さい。", "申し訳ございません", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 				}
 			}
 			else
@@ -245,13 +225,9 @@ public class LinkedLabelRotate
 				// 戻り値編集
 			}
 		}
-		catch (Exception ex)
+		catch (Exception)
 		{
-            ProjectData.SetProjectError(ex);
-			System.Exception exException = ex;
-
 			sMessages = null;
-			ProjectData.ClearProjectError();
 		}
 
 		return sMessages;
