@@ -117,9 +117,7 @@ Public Class IeWrapper : Implements IDisposable
     ''' </summary>
     ''' <returns>現在開いているURL</returns>
     Public Function getBaseAddress() As String
-        Dim returnVal As String
-        returnVal = Me.MyBrowser.LocationURL
-        Return returnVal
+        Return Me.MyBrowser.LocationURL
     End Function
 
     ''' <summary>
@@ -127,11 +125,10 @@ Public Class IeWrapper : Implements IDisposable
     ''' </summary>
     ''' <param name="sScript">javascriptのコード</param>
     Public Function execJScript(ByVal sScript As String) As Boolean
-        Dim returnVal As Boolean
         ' Needs a loaded document. Document3 is Nothing until the first completion, and again
         ' right after openUrl.
         CObj(Me.Document3).parentWindow.execScript(sScript, "JavaScript")
-        Return returnVal
+        Return False
     End Function
 
     ''' <summary>

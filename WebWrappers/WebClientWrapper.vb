@@ -92,24 +92,24 @@ Public Class WebClientWrapper : Implements IDisposable
         ' When True, the caller waits here and pumps UI messages with DoEvents, so event handlers
         ' can re-enter this object during the wait. When False, the call returns at once.
         If (IsSingleThread = True) Then
-            Dim shoot As Integer = 60
+            Dim pollsLeft As Integer = 60
             'スレッドAが開始されるまでループ
-            While threadA.ThreadState <> Threading.ThreadState.Running AndAlso 0 < shoot
+            While threadA.ThreadState <> Threading.ThreadState.Running AndAlso 0 < pollsLeft
                 System.Threading.Thread.Sleep(50)
                 Application.DoEvents()
-                shoot -= 1
+                pollsLeft -= 1
             End While
             'スレッドAが終了するまでループ
-            shoot = TimeoutSec * 1000 / 50
-            While threadA.ThreadState <> Threading.ThreadState.Stopped AndAlso 0 < shoot
+            pollsLeft = TimeoutSec * 1000 / 50
+            While threadA.ThreadState <> Threading.ThreadState.Stopped AndAlso 0 < pollsLeft
                 System.Threading.Thread.Sleep(50)
                 Application.DoEvents()
-                shoot -= 1
+                pollsLeft -= 1
             End While
-            ' shoot reaches 0 only when the wait ran out. A timeout aborts the worker and waits
+            ' pollsLeft reaches 0 only when the wait ran out. A timeout aborts the worker and waits
             ' for it to end before flagging the error; an abort during the fetch leaves Html and
             ' Exception empty.
-            If shoot < 1 Then
+            If pollsLeft < 1 Then
                 'タイムアウトになった場合
                 threadA.Abort()
                 Do While threadA.IsAlive
@@ -156,23 +156,23 @@ Public Class WebClientWrapper : Implements IDisposable
         'スレッドAを開始
         threadA.Start()
         If (IsSingleThread = True) Then
-            Dim shoot As Integer = 60
+            Dim pollsLeft As Integer = 60
             'スレッドAが開始されるまでループ
-            While threadA.ThreadState <> Threading.ThreadState.Running AndAlso 0 < shoot
+            While threadA.ThreadState <> Threading.ThreadState.Running AndAlso 0 < pollsLeft
                 System.Threading.Thread.Sleep(50)
                 Application.DoEvents()
-                shoot -= 1
+                pollsLeft -= 1
             End While
             'スレッドAが終了するまでループ
-            shoot = TimeoutSec * 1000 / 50
-            While threadA.ThreadState <> Threading.ThreadState.Stopped AndAlso 0 < shoot
+            pollsLeft = TimeoutSec * 1000 / 50
+            While threadA.ThreadState <> Threading.ThreadState.Stopped AndAlso 0 < pollsLeft
                 System.Threading.Thread.Sleep(50)
                 Application.DoEvents()
-                shoot -= 1
+                pollsLeft -= 1
             End While
             ' As in openUrl, a timeout aborts the worker and waits for it to end before flagging
             ' the error, so a late reply can't overwrite Html, ErrorFlag and BusyBrowser.
-            If shoot < 1 Then
+            If pollsLeft < 1 Then
                 'タイムアウトになった場合
                 threadA.Abort()
                 Do While threadA.IsAlive
@@ -197,8 +197,7 @@ Public Class WebClientWrapper : Implements IDisposable
     ''' 何もする事なし
     ''' </summary>
     Public Function execJscript(ByVal sScript As String) As Boolean
-        Dim returnVal As Boolean
-        Return returnVal
+        Return False
     End Function
 
     ''' <summary>
@@ -238,9 +237,7 @@ Public Class WebClientWrapper : Implements IDisposable
     End Function
 
     Public Function getBaseAddress() As String
-        Dim returnVal As String
-        returnVal = wc.BaseAddress
-        Return returnVal
+        Return wc.BaseAddress
     End Function
 
     Private Sub ThreadMethod()
