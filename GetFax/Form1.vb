@@ -77,15 +77,15 @@ Public Class Form1
     ''' <summary>
     ''' Counts tmTimer1 ticks; every twelfth tick runs the timeout check.
     ''' </summary>
-    Dim Selecter As Integer = 0
+    Dim nTickCount As Integer = 0
 
     Dim bIsCalledKG_Town As Boolean = False
 
 #End Region
 
     ''' <summary>
-    ''' Carries what MyProc needs, since MyProc is Shared and runs on a thread-pool thread without
-    ''' access to the form's fields.
+    ''' Carries what searchOneRow needs, since searchOneRow is Shared and runs on a thread-pool
+    ''' thread without access to the form's fields.
     ''' </summary>
     Private Class TaskInfo
         Public wcWebClient As WebClientEx
@@ -238,7 +238,7 @@ Public Class Form1
             llrLinkLabel.startTimer(5000, 0)
             llrLinkLabel.resetPeriod(7000)
         Else
-            MessageBox.Show(Me, "以下のエラーが発生しました。" & vbNewLine & vbNewLine & we.Message & vbNewLine & "（ステータスコードは" & CType(we.Status, Integer) & "です）" & vbNewLine & vbNewLine & "何度再起動しても同じエラーが発生する場合、このエラーメッセージを support@vendor.example 宛にご連絡ください。", "申し訳ございません", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(Me, "以下のエラーが発生しました。" & vbNewLine & vbNewLine & we.Message & vbNewLine & "（ステータスコードは" & we.Status & "です）" & vbNewLine & vbNewLine & "何度再起動しても同じエラーが発生する場合、このエラーメッセージを support@vendor.example 宛にご連絡ください。", "申し訳ございません", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
 
         enableForm()
@@ -264,7 +264,7 @@ Public Class Form1
         sFileMdb = ""
         Dim strArray As String() = Environment.GetCommandLineArgs()
         ' Index 0 is the program path, so this means at least one argument.
-        If 2 - 1 < strArray.Length Then
+        If 1 < strArray.Length Then
             listBoxFiles.Items.Add("")
             listBoxFiles.Items.Add(" FAX検索の条件を指定して「実行」ボタンをクリックしてください")
             listBoxFiles.Enabled = False
@@ -447,9 +447,9 @@ Public Class Form1
     Private Sub setTitle(ByVal n As Integer)
         Text = "顧客激増 FAX検索 V3 - "
         Select Case n
-            Case 6
+            Case MAX_ID_PRODUCT
                 Text &= "有料版"
-            Case 5
+            Case MIN_ID_PRODUCT
                 Text &= "無料版（登録済）"
             Case Else
                 Text &= "無料版（未登録）"
@@ -1269,10 +1269,9 @@ Public Class Form1
     End Sub
 
     Private Function setFilenameForSaving(ByRef sFilename As String, ByRef bAppend As Boolean) As Integer
-        ' vbEmpty is 0, which is no DialogResult, so the loop repeats until the dialog returns
-        ' one. Cancel in the append-or-overwrite question sets it back to 0 and shows the dialog
-        ' again.
-        Dim ret As Integer = vbEmpty
+        ' The loop repeats until the dialog returns a result. Cancel in the append-or-overwrite
+        ' question sets it back to None and shows the dialog again.
+        Dim ret As Integer = DialogResult.None
         Dim sd As SaveFileDialog = Me.SaveFileDialog1
 
         With sd
@@ -1284,7 +1283,7 @@ Public Class Form1
             .Filter = "CSVファイル(*.csv)|*.csv|全てのファイル(*.*)|*.*"
         End With
 
-        While ret = vbEmpty
+        While ret = DialogResult.None
             Try
                 ret = sd.ShowDialog(Me)
             Catch ex As Exception
@@ -1306,7 +1305,7 @@ Public Class Form1
                             sFilename = sd.FileName
                             bAppend = False
                         Case DialogResult.Cancel
-                            ret = vbEmpty
+                            ret = DialogResult.None
                             sFilename = ""
                         Case DialogResult.Abort
                         Case DialogResult.Retry
@@ -1377,8 +1376,8 @@ Public Class Form1
         ' All updates of one tick share this transaction, which the Finally block commits.
         Dim tx As System.Data.SQLite.SQLiteTransaction = co.BeginTransaction
         Dim i As Integer
-        i = Selecter Mod wcWebClient.Length()
-        Selecter += 1
+        i = nTickCount Mod wcWebClient.Length()
+        nTickCount += 1
         ' First pass: collect results from every client that is idle and has a URL.
         For i = 0 To wcWebClient.Length() - 1
             If Not wcWebClient(i).isBusy AndAlso Not wcWebClient(i).getUrl = "" Then
@@ -1552,7 +1551,7 @@ Public Class Form1
         Try
             Try
                 'タイムアウトチェック＞「ディスパッチャー」の役割
-                If Selecter Mod wcWebClient.Length() = 0 Then
+                If nTickCount Mod wcWebClient.Length() = 0 Then
                     ' A data row still at status 2 whose date_start is older than TIMEOUT_SEC ×
                     ' license.rate seconds counts as stuck; with rate 5 that is 50 seconds. Dates
                     ' are stored as fixed-width "yyyy/MM/dd HH:mm:ss" text, so the string
@@ -2229,12 +2228,12 @@ Public Class Form1
                 End If
             Case REGISTERED
                 Select Case license.productId
-                    Case 5
+                    Case MIN_ID_PRODUCT
                         If 5 < tbarRate.Value Then
                             MessageBox.Show(Me, "さらに高精度な検索は無料登録版・有料版のみご利用いただけます。", "申し訳ございません", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                             tbarRate.Value = 5
                         End If
-                    Case 6
+                    Case MAX_ID_PRODUCT
                 End Select
         End Select
 
@@ -2243,9 +2242,9 @@ Public Class Form1
         If license.rate = 0 Then license.rate = 1
     End Sub
 
-    Private Sub fugafuga()
+    Private Sub queueSearchOneRow()
         For i As Integer = 0 To 9
-            System.Threading.ThreadPool.QueueUserWorkItem(AddressOf MyProc, i)
+            System.Threading.ThreadPool.QueueUserWorkItem(AddressOf searchOneRow, i)
         Next
     End Sub
 
@@ -2254,14 +2253,14 @@ Public Class Form1
     ''' openUrl_SingleThread on this thread, and records the result with the same status-guarded
     ''' updates.
     ''' </summary>
-    Private Shared Sub MyProc(ByVal state As Object)
+    Private Shared Sub searchOneRow(ByVal state As Object)
         Dim nRet As Integer
         Dim co As New System.Data.SQLite.SQLiteConnection
         Dim cm_call As New System.Data.SQLite.SQLiteCommand
         Dim cm_resp As New System.Data.SQLite.SQLiteCommand
         Dim cm As New System.Data.SQLite.SQLiteCommand
         Dim ti As TaskInfo = CType(state, TaskInfo)
-        Dim idBrowser As Integer
+        Dim idData As Integer
         Dim nCompBuff As Integer = 0
         Dim dr_br As SQLiteDataReader = Nothing
         Dim dr_tg As SQLiteDataReader = Nothing
@@ -2276,7 +2275,7 @@ Public Class Form1
             dbCommon.cleanUpDBObjects(co, cm_call, dr_br)
         End Try
 
-        idBrowser = 0
+        idData = 0
         Dim s As String = ""
         Try
             Try
@@ -2287,13 +2286,13 @@ Public Class Form1
                 End If
                 dr_tg.Read()
 
-                idBrowser = dr_tg(0)
+                idData = dr_tg(0)
                 s = dbCommon.getStringFromReader(dr_tg(1))
                 dr_tg.Close()
 
                 cm.CommandText = String.Format("update t_browser set status={0}, date_last_update='{1}' where id_browser={2}", 2, DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss"), ti.wcWebClient.idClient)
                 cm.ExecuteNonQuery()
-                cm.CommandText = String.Format("update t_data set id_browser={0}, status={1}, date_start='{2}' where id_data={3}", ti.wcWebClient.idClient, 2, DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss"), idBrowser)
+                cm.CommandText = String.Format("update t_data set id_browser={0}, status={1}, date_start='{2}' where id_data={3}", ti.wcWebClient.idClient, 2, DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss"), idData)
                 cm.ExecuteNonQuery()
                 If ti.license.startTime.AddHours(24).ToString("yyyy/MM/dd HH:mm:ss") < Now.ToString("yyyy/MM/dd HH:mm:ss") Then
                     ti.license.startTime = Now
@@ -2318,7 +2317,7 @@ Public Class Form1
             cm = co.CreateCommand()
 
             ti.wcWebClient.reset()
-            ti.wcWebClient.openUrl_SingleThread(s + "+-npid=" + CStr(idBrowser), True)
+            ti.wcWebClient.openUrl_SingleThread(s + "+-npid=" + CStr(idData), True)
             If ti.wcWebClient.bIsLimitExceeded Then
                 dbCommon.cleanUpDBObjects(co, cm)
                 dbCommon.cleanUpDBObjects(co, cm_resp, dr_tg)

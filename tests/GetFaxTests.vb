@@ -27,7 +27,7 @@ Public Class GetFaxTests
         Ctl(Of Timer)(form, "tmTimer1").Stop()
         Ctl(Of Timer)(form, "tmTimer2").Stop()
         SetMember(form, "bStop", True)
-        ' Form1_Load never ran; the form's own Dispose would save .gf.bin and end the thread.
+        ' GetFaxForm_Load never ran; the form's own Dispose would save .gf.bin and end the thread.
         GC.SuppressFinalize(form)
     End Sub
 
