@@ -47,7 +47,7 @@ Public Class DelDupeForm
     Dim muiManipulateUserInfo As UserInfo.ManipulateUserInfo
 
     ' ウィンドウが表示されたときの処理
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub DelDupeForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' 初期フォームをセット
         muiManipulateUserInfo = New UserInfo.ManipulateUserInfo(msSetting, msSetting.GetType(), ".dd.bin")
         ' Saved settings with both toOriginal and delAllDupe False are treated as a first start
@@ -195,10 +195,10 @@ Public Class DelDupeForm
                 swCount = New StopWatch("ALL")
                 If rbToOneFile.Checked Then
                     ' The last dropped file is offered as the default name. setFilenameForSaving
-                    ' returns 1 (DialogResult.OK) only when a name was chosen.
+                    ' returns DialogResult.OK only when a name was chosen.
                     sFilenameToSave = CStr(listBoxFiles.Items(listBoxFiles.Items.Count - 1))
                     nResult = setFilenameForSaving(sFilenameToSave, bAppend)
-                    If 1 = nResult Then
+                    If DialogResult.OK = nResult Then
                         Dim swReadData As New StopWatch("readData")
                         ' 各ファイルの内容をそのまま連結して保存する
                         Try
@@ -284,7 +284,7 @@ Public Class DelDupeForm
                     If rbToOneFile.Checked Then
                         ' 1つのファイルにまとめる場合
                         nResult = setFilenameForSaving(sFilenameToSave, bAppend)
-                        If 1 = nResult Then
+                        If DialogResult.OK = nResult Then
                             saveDataToFileSQLite(sFilenameToSave, bAppend, False)
                             ReDim asFileChecked(0)
                             asFileChecked(0) = sFilenameToSave
@@ -300,7 +300,7 @@ Public Class DelDupeForm
                             Path.GetDirectoryName(CStr(listBoxFiles.Items(0)))
                         nResult = FolderBrowserDialog1.ShowDialog(Me)
                         Dim sDirectoryToSave As String = FolderBrowserDialog1.SelectedPath
-                        If 1 = nResult Then
+                        If DialogResult.OK = nResult Then
                             ReDim asFileChecked(listBoxFiles.Items.Count - 1)
                             For Each sFilenameToSave In listBoxFiles.Items
                                 ' Writing covers 80 to 98 percent; with 1 of 2 files written, 80 +
@@ -700,8 +700,7 @@ Public Class DelDupeForm
             tranInsert.Dispose()
             tranInsert = Nothing
             oReader.Dispose()
-            Dim datReader As SQLiteDataReader = Nothing
-            dbCommon.cleanUpDBObjects(oSQLiteConnection, oSQLiteCommand, datReader)
+            dbCommon.cleanUpDBObjects(oSQLiteConnection, oSQLiteCommand)
         End Try
         Return True
     End Function
@@ -883,19 +882,13 @@ Public Class DelDupeForm
             oSQLiteCommand2.ExecuteNonQuery()
         Loop
         tran.Commit()
-        Dim sd As SQLiteDataReader = Nothing
         ' Both commands share oSQLiteConnection, so cleanup is called once per command.
-        dbCommon.cleanUpDBObjects(oSQLiteConnection, oSQLiteCommand, sd)
-        sd = Nothing
-        dbCommon.cleanUpDBObjects(oSQLiteConnection, oSQLiteCommand2, sd)
+        dbCommon.cleanUpDBObjects(oSQLiteConnection, oSQLiteCommand)
+        dbCommon.cleanUpDBObjects(oSQLiteConnection, oSQLiteCommand2)
     End Sub
 
     Private Function makeOrder() As String
-        Dim sReturn As String
-        Dim sOrder As String = ""
-
-        sReturn = "name,address,tel,mail,fax"
-        Return sReturn
+        Return "name,address,tel,mail,fax"
     End Function
 
     ''' <summary>
@@ -1125,7 +1118,7 @@ Public Class DelDupeForm
     ' SQLiteからデータを取得しファイルに書き出す
     Private Sub saveDataToFileSQLite(ByVal sFilename As String, ByVal sFolder As String, _
         ByVal bAppend As Boolean, ByVal bOnlyThisFile As Boolean)
-        Dim bRetryable As Boolean = False
+        Dim bIsDone As Boolean = False
         Dim oSQLiteConnection As New SQLiteConnection
         Dim oSQLiteCommand As New SQLiteCommand
         Dim nCnt As Integer
@@ -1241,24 +1234,24 @@ Public Class DelDupeForm
                 Loop
                 sdrReader.Close()
                 swWriter.Close()
-                bRetryable = True
+                bIsDone = True
             Catch ex As System.Exception
                 ' The reader and the file are closed first. Cancel ends the loop without saving; OK
                 ' writes the file again through a new call, and then ends the loop.
                 If Not sdrReader Is Nothing Then sdrReader.Close()
                 swWriter.Close()
-                bRetryable = (System.Windows.Forms.DialogResult.Cancel = _
+                bIsDone = (System.Windows.Forms.DialogResult.Cancel = _
                     MessageBox.Show(sFilename & "と同じ名前のものが使用中の可能性があります。" & _
                     ControlChars.Lf & "使用中のファイルを閉じて[OK]ボタンをクリックしてください。" & _
                     ControlChars.Lf & _
                     "[キャンセル]ボタンをクリックすると保存しません。", "保存に失敗しました", _
                     MessageBoxButtons.OKCancel, MessageBoxIcon.Warning))
-                If Not bRetryable Then
+                If Not bIsDone Then
                     saveDataToFileSQLite(sFilename, sFolder, bAppend, bOnlyThisFile)
-                    bRetryable = True
+                    bIsDone = True
                 End If
             End Try
-        Loop Until bRetryable
+        Loop Until bIsDone
 
         If Not sdrReader Is Nothing Then
             sdrReader = Nothing
@@ -1272,13 +1265,13 @@ Public Class DelDupeForm
     End Sub
 
     ''' <summary>
-    ''' Returns the dialog result as Integer: 1 for OK, 2 for Cancel. 0 keeps the loop going: after
+    ''' Returns the dialog result as Integer: OK or Cancel. None keeps the loop going: after
     ''' an exception while opening, the dialog reopens in My Documents, and Cancel in the append
     ''' prompt shows the save dialog again.
     ''' </summary>
     Private Function setFilenameForSaving( _
         ByRef sFilename As String, ByRef bAppend As Boolean) As Integer
-        Dim nResult As Integer = 0
+        Dim nResult As Integer = DialogResult.None
 
         With SaveFileDialog1
             .RestoreDirectory = True
@@ -1286,14 +1279,14 @@ Public Class DelDupeForm
             .OverwritePrompt = False
             .FileName = sFilename
             .Filter = "CSVファイル(*.csv)|*.csv|全てのファイル(*.*)|*.*"
-            Do While 0 = nResult
+            Do While DialogResult.None = nResult
                 Try
                     nResult = .ShowDialog(Me)
                 Catch ex As Exception
                     ' オープン失敗（マイ ドキュメントが存在しない環境）
                     SaveFileDialog1.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
                 End Try
-                If 1 <> nResult Then ' キャンセルされた場合
+                If DialogResult.OK <> nResult Then ' キャンセルされた場合
                     sFilename = ""
                     bAppend = False
                 ElseIf "" <> "" & Dir(.FileName) Then ' 同名ファイルが存在した場合
@@ -1308,7 +1301,7 @@ Public Class DelDupeForm
                             sFilename = .FileName
                             bAppend = False
                         Case DialogResult.Cancel
-                            nResult = 0
+                            nResult = DialogResult.None
                             sFilename = ""
                     End Select
                 Else    ' 同名ファイルが存在しない場合

@@ -22,7 +22,7 @@ Public Class DelDupeTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' Form1_Load never ran, so the form's own Dispose (which saves .dd.bin) is not called.
+        ' DelDupeForm_Load never ran, so the form's own Dispose (which saves .dd.bin) is not called.
         GC.SuppressFinalize(form)
     End Sub
 
@@ -204,14 +204,14 @@ Public Class DelDupeTests
         IO.File.Delete(file)
         Try
             Dim first As New DelDupeForm()
-            CallPrivate(first, "Form1_Load", first, EventArgs.Empty)
+            CallPrivate(first, "DelDupeForm_Load", first, EventArgs.Empty)
             Assert.True(Ctl(Of CheckBox)(first, "chkName").Checked AndAlso Ctl(Of CheckBox)(first, "chkAddress").Checked)
             Assert.True(Ctl(Of RadioButton)(first, "rbToOneFile").Checked)
             Ctl(Of CheckBox)(first, "chkTel").Checked = True
             Ctl(Of RadioButton)(first, "rbToOriginal").Checked = True
             first.Dispose()
             Dim second As New DelDupeForm()
-            CallPrivate(second, "Form1_Load", second, EventArgs.Empty)
+            CallPrivate(second, "DelDupeForm_Load", second, EventArgs.Empty)
             Assert.True(Ctl(Of CheckBox)(second, "chkTel").Checked)
             Assert.True(Ctl(Of RadioButton)(second, "rbToOriginal").Checked)
             second.Dispose()
