@@ -49,7 +49,7 @@ Public Class DelDupeTests
     End Function
 
     <Fact>
-    Sub D3_OneFile_MergesEachGroupIntoOneRow()
+    Sub OneFile_MergesEachGroupIntoOneRow()
         Dim a As String = WriteList(folder, "a.csv", Row("山田商店", "03-1234-5678", "0120-000-000", "東京都", "食品"),
                                     Row("港屋", "045-222-3333", "", "横浜市"))
         Dim b As String = WriteList(folder, "b.csv", Row("山田商店", "", "03-1234-5679", "東京都", "食品,雑貨"))
@@ -63,7 +63,7 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D4_ToOriginalFiles_KeepsDuplicatesAcrossFilesUnlessAskedNotTo()
+    Sub ToOriginalFiles_KeepsDuplicatesAcrossFilesUnlessAskedNotTo()
         Dim a As String = WriteList(folder, "a.csv", Row("山田商店", "03-1234-5678", "", "東京都"), Row("山田商店", "03-1234-5678", "", "東京都"))
         Dim b As String = WriteList(folder, "b.csv", Row("山田商店", "03-1234-5678", "", "東京都"))
         Check("chkTel")
@@ -86,7 +86,7 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D4_DatabaseFailsToOpenWhileWriting_RetryWritesTheFile()
+    Sub DatabaseFailsToOpenWhileWriting_RetryWritesTheFile()
         Dim a As String = WriteList(folder, "a.csv", Row("山田商店", "03-1234-5678", "", "東京都"))
         Load(a)
         Dim outDir As String = Path.Combine(folder, "out")
@@ -102,7 +102,7 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D3_ReadingFailsInTheDatabase_TheErrorShows_NoRowIsCounted()
+    Sub ReadingFailsInTheDatabase_TheErrorShows_NoRowIsCounted()
         Query(db, "create trigger refuse before insert on t_data when new.tel='045-222-3333' begin select raise(abort, 'refused'); end")
         Dim a As String = WriteList(folder, "a.csv", Row("山田商店", "03-1234-5678", "", "東京都"), Row("港屋", "045-222-3333", "", "横浜市"))
         Using d As New DialogAnswerer(Press("Cancel"))
@@ -113,14 +113,14 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D1_NewsLabelClickedBeforeTheMessagesArrive_DoesNothing()
+    Sub NewsLabelClickedBeforeTheMessagesArrive_DoesNothing()
         Dim label As LinkLabel = Ctl(Of LinkLabel)(form, "llbMessage")
         CallPrivate(form, "llbMessage_LinkClicked", label, New LinkLabelLinkClickedEventArgs(label.Links(0)))
         Assert.True(label.LinkVisited)
     End Sub
 
     <Fact>
-    Sub D5_Formats1And2_LockCriteriaAndWriteNameTelOrTelOnly()
+    Sub Formats1And2_LockCriteriaAndWriteNameTelOrTelOnly()
         Dim list As String = WriteList(folder, "np.csv", "山田商店,03-1234-5678,メモ", "山田商店,03-1234-5678")
         Dim cmb As ComboBox = Ctl(Of ComboBox)(form, "cmbFormat")
         Check("chkName", "chkAddress", "chkTel", "chkFax", "chkMail")
@@ -139,7 +139,7 @@ Public Class DelDupeTests
         Assert.Equal({"""03-1234-5678"""}, SaveToOne())
     End Sub
     <Fact>
-    Sub D6_NoCriterion_JoinsTheFilesIntoTheChosenFile()
+    Sub NoCriterion_JoinsTheFilesIntoTheChosenFile()
         Dim a As String = WriteList(folder, "a.csv", "山田商店,03-1234-5678")
         Dim b As String = WriteList(folder, "b.csv", "山田商店,03-1234-5678", "港屋,045-222-3333")
         Check()
@@ -152,7 +152,7 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D7_StopDuringARun_ReadsNoMoreRows()
+    Sub StopDuringARun_ReadsNoMoreRows()
         Dim list As String = WriteList(folder, "a.csv", "山田商店,03-1234-5678", "港屋,045-222-3333")
         CallPrivate(form, "disableForm")
         CallPrivate(form, "btnExec_Click", form, EventArgs.Empty)
@@ -162,7 +162,7 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D8_CalledByGetFax_MergesTheCallersDatabase()
+    Sub CalledByGetFax_MergesTheCallersDatabase()
         Dim callerDb As String = Path.Combine(folder, "kggf3.tmp")
         File.Copy(Path.Combine(ProgramFolder(), "kggf.bin"), callerDb)
         SetMember(form, "sFileMdb", callerDb)
@@ -199,7 +199,7 @@ Public Class DelDupeTests
         Assert.Equal({"0120-111-111", "xyz", "1"}, merged)
     End Sub
     <Fact>
-    Sub D1_D9_SettingsDefaultOnFirstStart_SavedOnCloseAndRestored()
+    Sub SettingsDefaultOnFirstStart_SavedOnCloseAndRestored()
         Dim file As String = Path.Combine(Application.StartupPath, ".dd.bin")
         IO.File.Delete(file)
         Try
@@ -221,7 +221,7 @@ Public Class DelDupeTests
     End Sub
 
     <Fact>
-    Sub D2_FileList_AcceptsCsvAndTxtOnly_ResetClears()
+    Sub FileList_AcceptsCsvAndTxtOnly_ResetClears()
         Dim list As ListBox = Drop(form, "/tmp/a.csv", "/tmp/b.TXT", "/tmp/c.doc")
         Assert.Equal({"/tmp/a.csv", "/tmp/b.TXT"}, list.Items.Cast(Of String)())
         Assert.Equal(" CSV以外はドロップできません", Ctl(Of StatusBar)(form, "stStatus").Text)

@@ -72,7 +72,7 @@ Public Class GetFaxTests
     End Function
 
     <Fact>
-    Sub G1_StartUp_LicenceServerRefuses_TitleShowsTheUnregisteredFreeEdition()
+    Sub StartUp_LicenceServerRefuses_TitleShowsTheUnregisteredFreeEdition()
         license.productId = 6
         CallPrivate(form, "getLicenseInfo")
         CallPrivate(form, "setTitle", license.productId)
@@ -81,7 +81,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G2_FileList_AcceptsCsvAndTxtOnly_ResetClears()
+    Sub FileList_AcceptsCsvAndTxtOnly_ResetClears()
         Dim list As ListBox = Drop(form, "/tmp/a.csv", "/tmp/b.txt", "/tmp/c.xls")
         Assert.Equal({"/tmp/a.csv", "/tmp/b.txt"}, list.Items.Cast(Of String)())
         Assert.Equal(" CSV以外はドロップできません", Ctl(Of StatusBar)(form, "stStatus").Text)
@@ -90,7 +90,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G3_Format0_SearchFindsTheFaxOnTheShopPage()
+    Sub Format0_SearchFindsTheFaxOnTheShopPage()
         Load(0, Row("山田商店", "03-1234-5678"), Row("みどり花店", "06-6987-6543"), Row("港屋", "045-222-3333"), Row("既知", "03-0000-1111", "03-0000-1112"))
         Dim urls As List(Of String()) = Query(db, "select url, status, has_fax from t_data order by id_data")
         Assert.StartsWith("http://api.search.yahoo.co.jp/WebSearchService/V1/webSearch?appid=YOUR_APP_ID&results=1&", urls(0)(0))
@@ -105,7 +105,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G4_TwoStep_TheReplyCarriesTheFaxOrSendsTheRowOnToTheSearch()
+    Sub TwoStep_TheReplyCarriesTheFaxOrSendsTheRowOnToTheSearch()
         Load(1, "浪速商会,06-6123-4567,大阪,本店", "山田商店,03-1234-5678", "港屋,045-222-3333")
         Assert.StartsWith("http://203.0.113.10/getfax.php?tel=06-6123-4567&id=getfax&", Query(db, "select url from t_data order by id_data")(0)(0))
         RunSearch()
@@ -115,7 +115,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G5_BackToTheOriginalFiles_EachGetsItsOwnRows()
+    Sub BackToTheOriginalFiles_EachGetsItsOwnRows()
         Ctl(Of ComboBox)(form, "cmbFormat").SelectedIndex = 2
         Dim a As String = WriteList(folder, "a.csv", "03-1111-1111")
         Dim b As String = WriteList(folder, "b.csv", "03-2222-2222", "03-3333-3333")
@@ -129,7 +129,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G6_MergeProgramMissing_AskedForAndCancelSearchesWithoutMerging()
+    Sub MergeProgramMissing_AskedForAndCancelSearchesWithoutMerging()
         CallPrivate(form, "redimWebClient", 11)
         Ctl(Of ComboBox)(form, "cmbFormat").SelectedIndex = 0
         Ctl(Of CheckBox)(form, "chkDelDupe").Checked = True
@@ -144,7 +144,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G3_ReadingFailsInTheDatabase_TheErrorShows_NoRowIsCounted()
+    Sub ReadingFailsInTheDatabase_TheErrorShows_NoRowIsCounted()
         Query(db, "create trigger refuse before insert on t_data when new.tel='045-222-3333' begin select raise(abort, 'refused'); end")
         Ctl(Of ComboBox)(form, "cmbFormat").SelectedIndex = 0
         Dim list As String = WriteList(folder, "list.csv", Row("山田商店", "03-1234-5678"), Row("港屋", "045-222-3333"))
@@ -157,7 +157,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G7_StopQuestion_CancelGoesOn_YesKeepsTheRunForResuming()
+    Sub StopQuestion_CancelGoesOn_YesKeepsTheRunForResuming()
         Ctl(Of Button)(form, "btnExec").Text = "中止(&S)"
         Dim search As Timer = Ctl(Of Timer)(form, "tmTimer1")
         search.Interval = 3600000
@@ -176,7 +176,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G8_Resume_CountsTheUnfinishedRun()
+    Sub Resume_CountsTheUnfinishedRun()
         Load(2, "03-1111-1111", "03-2222-2222", "03-3333-3333", "03-4444-4444")
         Query(db, "update t_data set status=2 where id_data=(select min(id_data) from t_data)")
         Query(db, "update t_data set status=3 where id_data>(select min(id_data)+1 from t_data)")
@@ -189,7 +189,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G9_FreeRegistration_EmptyMailAndShortNameRefused_ServerRefuses()
+    Sub FreeRegistration_EmptyMailAndShortNameRefused_ServerRefuses()
         Ctl(Of TextBox)(form, "tbMail").Text = ""
         Using d As New DialogAnswerer(Press("OK"))
             CallPrivate(form, "btnRegistFree_Click", form, EventArgs.Empty)
@@ -204,7 +204,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G10_PaidRegistration_WrongKeyRefused_ProductStaysUnregistered()
+    Sub PaidRegistration_WrongKeyRefused_ProductStaysUnregistered()
         Ctl(Of TextBox)(form, "tbKey").Text = "0123456789abcdef0123456789abcdef"
         Using New DialogAnswerer(Press("OK"))
             CallPrivate(form, "btnRegistUser_Click", form, EventArgs.Empty)
@@ -213,7 +213,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G11_FreeEdition_HighSpeedAndAccuracyAboveOneRefused()
+    Sub FreeEdition_HighSpeedAndAccuracyAboveOneRefused()
         Using New DialogAnswerer(Press("OK"), Press("OK"))
             Ctl(Of CheckBox)(form, "chkDouble").Checked = True
             Ctl(Of TrackBar)(form, "tbarRate").Value = 5
@@ -224,7 +224,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub G13_SettingsFile_RoundTrip()
+    Sub SettingsFile_RoundTrip()
         Dim file As String = Path.Combine(Application.StartupPath, ".test-gf.bin")
         Try
             Dim mli As New ManipulateLicenseInfoEx(license, GetType(LicenseInfo2), ".test-gf.bin")
@@ -245,7 +245,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub Rules_RowsWithoutTelOrWithFaxGetNoUrl_MailSearchUsesTheFax()
+    Sub RowsWithoutTelOrWithFaxGetNoUrl_MailSearchUsesTheFax()
         Assert.Equal("", CallPrivate(form, "makeUrl", "山田商店", "", "", "", False))
         Assert.Equal("", CallPrivate(form, "makeUrl", "山田商店", "03-1234-5678", "03-1234-5679", "", False))
         Dim mailUrl As String = CStr(CallPrivate(form, "makeUrl", "山田商店", "", "03-1234-5679", "", True))
@@ -253,7 +253,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub Rules_FreeEdition_500RowsAndTwoStepForTheFirst50_SlowAfter30()
+    Sub FreeEdition_500RowsAndTwoStepForTheFirst50_SlowAfter30()
         Load(1, Enumerable.Range(0, 502).Select(Function(i) String.Format("店{0},03-5{0:000}-{0:0000}", i)).ToArray())
         Dim urls As List(Of String()) = Query(db, "select url from t_data order by id_data")
         Assert.Equal(500, urls.Count)
@@ -267,7 +267,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub Rules_CheckValidate_KeepsNearFaxOnly()
+    Sub CheckValidate_KeepsNearFaxOnly()
         Dim wc As New WebClientEx(0, 0, False)
         Dim check = Function(text As String, fax As String, distance As Integer) As Object()
                         Dim args As Object() = {text, fax.Substring(fax.Length - 4), fax, "", distance}
@@ -284,7 +284,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub Rules_Scrape_FindsTheMailNearALaterAtSign()
+    Sub Scrape_FindsTheMailNearALaterAtSign()
         Dim wc As New WebClientEx(0, 0, False)
         SetMember(wc, "Url", CStr(CallPrivate(form, "makeUrl", "みなと文具店", "03-4444-5555", "", "", False)) & "+-npid=7")
         CallPrivate(wc, "yahooAPI", "<ResultSet xmlns=""urn:yahoo:jp:srch"" totalResultsReturned=""1""><Result><Url>http://shops.example/shop_e.html</Url></Result></ResultSet>")
@@ -329,7 +329,7 @@ Public Class GetFaxTests
     End Sub
 
     <Fact>
-    Sub Rules_GetCode_GuessesTheJapaneseEncoding()
+    Sub GetCode_GuessesTheJapaneseEncoding()
         Dim text As String = "日本語のテキストです"
         Assert.Equal(932, WebClientWrapper.GetCode(Encoding.GetEncoding("Shift_JIS").GetBytes(text)).CodePage)
         Assert.Equal(65001, WebClientWrapper.GetCode(Encoding.UTF8.GetBytes(text)).CodePage)
