@@ -114,9 +114,6 @@ Public Class Form1
 
         mli = New ManipulateLicenseInfoEx(license, license.GetType(), ".gf.bin")
 
-        If Not license.FileExists Then
-        End If
-
         ' One of the two output modes must be on; "one file" is the default.
         If Not license.toOneFile AndAlso Not license.toOriginal Then license.toOneFile = True
 
@@ -157,11 +154,11 @@ Public Class Form1
         Dim ds As New DataSet("顧客激増 FAX検索")
         Dim dt As DataTable
         dt = ds.Tables.Add("製品ラインナップ")
-        Dim dc_type As DataColumn = dt.Columns.Add("タイプ")
-        Dim dc_speed As DataColumn = dt.Columns.Add("検索速度")
-        Dim dc_acc As DataColumn = dt.Columns.Add("高精度検索")
-        Dim dc_mail As DataColumn = dt.Columns.Add("ﾒｰﾙ検索")
-        Dim dc_price As DataColumn = dt.Columns.Add("価格")
+        dt.Columns.Add("タイプ")
+        dt.Columns.Add("検索速度")
+        dt.Columns.Add("高精度検索")
+        dt.Columns.Add("ﾒｰﾙ検索")
+        dt.Columns.Add("価格")
         ' Display only. The limits themselves are applied in chkDouble_CheckedChanged,
         ' tbarRate_Scroll, copyFile2Mdb and tmTimer1_Tick.
         dt.Rows.Add(New Object() {"無料(未登録)", "600件/時", "×", "×", "0円"})
@@ -494,7 +491,6 @@ Public Class Form1
     ''' </summary>
     Private Sub btnExec_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnExec.Click
         Dim bIsResume As Boolean
-        Dim dt As New System.Data.DataTable
         Dim nCount1, nCount2 As Integer
         nCount1 = 0
         nCount2 = 0
@@ -1494,9 +1490,6 @@ Public Class Form1
                             End If
                             cm_call.ExecuteNonQuery()
 
-                            If 0 < nRetryCallCount Then
-                            End If
-
                             bIsRetryCall = False
 
                         Catch ex As Exception
@@ -1527,7 +1520,6 @@ Public Class Form1
                                     Exit Sub
                                 End If
                             End If
-                        Finally
                         End Try
                     End While
                 Catch ex As Exception
@@ -1543,7 +1535,6 @@ Public Class Form1
                         Application.Exit()
                         Exit Sub
                     End If
-                Finally
                 End Try
             End If
         Next
@@ -1884,7 +1875,6 @@ Public Class Form1
                     dr = Nothing
                     dbCommon.cleanUpDBObjects(co, cm, dr)
                 End Try
-            Else
             End If
         End If
     End Sub
@@ -2372,9 +2362,6 @@ Public Class Form1
                     cm_call.CommandText = String.Format("update t_browser set status=1, date_last_update='{0}' where id_browser={1}", DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss"), ti.wcWebClient.idClient)
                     cm_call.ExecuteNonQuery()
 
-                    If 0 < nRetryCallCount Then
-                    End If
-
                 Catch ex As Exception
                     nRetryCallCount += 1
 
@@ -2387,7 +2374,6 @@ Public Class Form1
                 dbCommon.cleanUpDBObjects(co, cm)
                 dbCommon.cleanUpDBObjects(co, cm_resp, dr_tg)
                 dbCommon.cleanUpDBObjects(co, cm_call, dr_br)
-            Finally
             End Try
         End If
 
