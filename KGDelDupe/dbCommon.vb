@@ -6,7 +6,7 @@ Public Class dbCommon
     ''' <summary>
     ''' The quotes keep a path with spaces or semicolons as one Data Source value.
     ''' </summary>
-    Public Shared Function getConnectionString(db_file As String) As Object
+    Public Shared Function getConnectionString(db_file As String) As String
         Return String.Format("Data Source=""{0}""", db_file)
     End Function
 

@@ -7,8 +7,6 @@ Imports System.Data.SQLite
 Class len_max
     Inherits SQLiteFunction
 
-    Dim dummy As Integer = 0
-
     Public Overrides Sub [Step](ByVal args() As Object, ByVal stepNumber As Integer, ByRef contextData As Object)
 
         If args.Length = 1 AndAlso Not IsDBNull(args(0)) Then
