@@ -412,7 +412,7 @@ Public Class Form1
                 End If
             Else
                 cm.CommandText = "select count(*) from t_data where status=3"
-                ' Finished rows exist but the last save did not complete; saveDataToFileJet sets
+                ' Finished rows exist but the last save did not complete; saveDataToFileSQLite sets
                 ' SaveComplete only after writing.
                 If 0 < cm.ExecuteScalar() AndAlso Not license.SaveComplete Then
                     If MessageBox.Show(Me, "前回の検索が保存されていません。保存しますか？", "操作の確認", MessageBoxButtons.YesNo, MessageBoxIcon.Error) = DialogResult.Yes Then
@@ -1146,10 +1146,10 @@ Public Class Form1
         Return sType
     End Function
 
-    Private Sub saveDataToFileJet(ByVal sFilename As String, ByVal bAppend As Boolean, ByVal bOnlyThisFile As Boolean)
+    Private Sub saveDataToFileSQLite(ByVal sFilename As String, ByVal bAppend As Boolean, ByVal bOnlyThisFile As Boolean)
         ' The output keeps the source file name; this overload writes it back into the folder it
         ' came from.
-        saveDataToFileJet(sFilename, Path.GetDirectoryName(sFilename), bAppend, bOnlyThisFile)
+        saveDataToFileSQLite(sFilename, Path.GetDirectoryName(sFilename), bAppend, bOnlyThisFile)
     End Sub
 
     ''' <summary>
@@ -1158,7 +1158,7 @@ Public Class Form1
     ''' name, tel and fax, format 2 tel and fax. Formats 1 and 2 add mail for registered mail
     ''' search. Extra input fields are appended as further columns.
     ''' </summary>
-    Private Sub saveDataToFileJet(ByVal sFilename As String, ByVal sFolder As String, ByVal bAppend As Boolean, ByVal bOnlyThisFile As Boolean)
+    Private Sub saveDataToFileSQLite(ByVal sFilename As String, ByVal sFolder As String, ByVal bAppend As Boolean, ByVal bOnlyThisFile As Boolean)
         Dim bIsDone As Boolean = False
         Dim whereClause, firstColumnOnly As String
         Dim cmSelect, cmInsert As New System.Data.SQLite.SQLiteCommand
@@ -1815,7 +1815,7 @@ Public Class Form1
 
         If rbToOneFile.Checked Then
             nRet = setFilenameForSaving(sFilename, bAppend)
-            If nRet = DialogResult.OK Then saveDataToFileJet(sFilename, bAppend, False)
+            If nRet = DialogResult.OK Then saveDataToFileSQLite(sFilename, bAppend, False)
         Else
             Dim co As New System.Data.SQLite.SQLiteConnection
             Dim cm As New System.Data.SQLite.SQLiteCommand
@@ -1861,7 +1861,7 @@ Public Class Form1
 
                         sFilename = dbCommon.getStringFromReader(dr(0))
 
-                        saveDataToFileJet(sFilename, strFolder, False, True)
+                        saveDataToFileSQLite(sFilename, strFolder, False, True)
 
                         nOriginal += 1
                         nCount = nCount + 1

@@ -67,7 +67,7 @@ Public Class GetFaxTests
 
     Private Function Save() As String()
         Dim out As String = Path.Combine(folder, "out.csv")
-        CallPrivate(form, "saveDataToFileJet", out, False, False)
+        CallPrivate(form, "saveDataToFileSQLite", out, False, False)
         Return File.ReadAllLines(out)
     End Function
 
@@ -122,8 +122,8 @@ Public Class GetFaxTests
         CallPrivate(form, "copyFile2Mdb", a)
         CallPrivate(form, "copyFile2Mdb", b)
         Dim outDir As String = NewFolder()
-        CallPrivate(form, "saveDataToFileJet", a, outDir, False, True)
-        CallPrivate(form, "saveDataToFileJet", b, outDir, False, True)
+        CallPrivate(form, "saveDataToFileSQLite", a, outDir, False, True)
+        CallPrivate(form, "saveDataToFileSQLite", b, outDir, False, True)
         Assert.Equal({"""03-1111-1111"","""""}, File.ReadAllLines(Path.Combine(outDir, "a.csv")))
         Assert.Equal(2, File.ReadAllLines(Path.Combine(outDir, "b.csv")).Length)
     End Sub
