@@ -1419,7 +1419,6 @@ Public Class Form1
 
                 Try
                     Dim bIsRetryCall As Boolean = True
-                    Dim nRetryCallCount As Integer = 0
                     While bIsRetryCall
                         Try
                             ' Mail is written only when it was requested, found and the user is
@@ -1493,8 +1492,6 @@ Public Class Form1
                             bIsRetryCall = False
 
                         Catch ex As Exception
-                            nRetryCallCount += 1
-
                             dbCommon.cleanUpDBObjects(co, cm)
                             dbCommon.cleanUpDBObjects(co, cm_resp, dr_tg)
                             dbCommon.cleanUpDBObjects(co, cm_call, dr_br)
@@ -2315,8 +2312,6 @@ Public Class Form1
             End If
 
             Try
-                Dim bIsRetryCall As Boolean = True
-                Dim nRetryCallCount As Integer = 0
                 Try
                     If ti.bGetMail AndAlso Not ti.wcWebClient.sMail = "" AndAlso ti.nRegistered = REGISTERED Then
                         cm_call.CommandText = "update t_data set fax=@fax, mail=@mail, status=3, date_complete=@date, date_last_update=@date where id_data=@id_data and status=2 and (mail='' or mail is NULL)"
@@ -2363,8 +2358,6 @@ Public Class Form1
                     cm_call.ExecuteNonQuery()
 
                 Catch ex As Exception
-                    nRetryCallCount += 1
-
                     dbCommon.cleanUpDBObjects(co, cm)
                     dbCommon.cleanUpDBObjects(co, cm_resp, dr_tg)
                     dbCommon.cleanUpDBObjects(co, cm_call, dr_br)
